@@ -562,12 +562,12 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
         Select Case CType(FiniteState, QueueStateChangedEventArgs.FiniteStateEnum)
 
             'Filed Created
-            Case QueueStateChangedEventArgs.FiniteStateEnum.Created
+            Case QueueStateChangedEventArgs.FiniteStateEnum.Unstarted
 
                 Select Case eArgs.Action
 
                     'StateAction "1 - Klar att köra"
-                    Case CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.StartWait
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.StartWait
                         ' A new queue can only be made ready; it moves from Created to Waiting.
                         DoStartWait(QueueStateChangedEventArgs.FiniteStateEnum.Waiting, eArgs)
 
@@ -579,13 +579,13 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
                 Select Case eArgs.Action
 
                     'StateAction "3 - Kör nu"
-                    Case CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.RunResume
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.RunResume
                         ' Run is accepted from Waiting and, further down, again from Running.
                         ' Repeating it while running interrupts the worker once more.
                         DoRunResume(QueueStateChangedEventArgs.FiniteStateEnum.Running, eArgs)
 
                     'StateAction "4 - Stoppa"
-                    Case CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.StopAbort
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.StopAbort
                         ' A waiting queue can be stopped without ever running.
                         DoStopAbort(QueueStateChangedEventArgs.FiniteStateEnum.Stopped, eArgs)
 
@@ -597,11 +597,11 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
                 Select Case eArgs.Action
 
                     'StateAction "3 - Kör nu"
-                    Case CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.RunResume
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.RunResume
                         DoRunResume(QueueStateChangedEventArgs.FiniteStateEnum.Running, eArgs)
 
                     'StateAction "4 - Stoppa"
-                    Case CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.StopAbort
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.StopAbort
                         DoStopAbort(QueueStateChangedEventArgs.FiniteStateEnum.Stopped, eArgs)
 
                 End Select
@@ -612,11 +612,11 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
                 Select Case eArgs.Action
 
                     'StateAction "1 - Klar att köra"
-                    Case CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.StartWait
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.StartWait
                         DoSuspendPause(QueueStateChangedEventArgs.FiniteStateEnum.Running, eArgs)
 
                     'StateAction "4 - Stoppa"
-                    Case CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.StopAbort
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.StopAbort
                         DoStopAbort(QueueStateChangedEventArgs.FiniteStateEnum.Stopped, eArgs)
 
                 End Select
@@ -627,7 +627,7 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
                 Select Case eArgs.Action
 
                     'StateAction "1 - Klar att köra"
-                    Case CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.StartWait
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.StartWait
                         ' A stopped queue accepts only StartWait, which returns it to Waiting;
                         ' other actions are ignored.
                         DoStartWait(QueueStateChangedEventArgs.FiniteStateEnum.Waiting, eArgs)
@@ -654,7 +654,7 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
     ''' 
     ''' </remarks>
     Public Function StartWait() As Boolean
-        Return ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(Me, CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.StartWait, ""))
+        Return ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(Me, QueueStateChangedEventArgs.FiniteStateActionEnum.StartWait, ""))
     End Function
 
     ''' <summary>Pausa jobbkörning.</summary>
@@ -667,7 +667,7 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
     ''' 
     ''' </remarks>
     Public Function SuspendPause() As Boolean
-        Return ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(Me, CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.SuspendPause, ""))
+        Return ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(Me, QueueStateChangedEventArgs.FiniteStateActionEnum.SuspendPause, ""))
     End Function
 
     ''' <summary>Köra eller återuppta jobbkörning.</summary>
@@ -680,7 +680,7 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
     ''' 
     ''' </remarks>
     Public Function RunResume() As Boolean
-        Return ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(Me, CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.RunResume, ""))
+        Return ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(Me, QueueStateChangedEventArgs.FiniteStateActionEnum.RunResume, ""))
     End Function
 
     ''' <summary>Stoppa eller avbryta jobbkörning.</summary>
@@ -693,7 +693,7 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
     ''' 
     ''' </remarks>
     Public Function StopAbort() As Boolean
-        Return ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(Me, CYNORIXFiniteStateChangedEventArgs.FiniteStateActionEnum.StopAbort, ""))
+        Return ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(Me, QueueStateChangedEventArgs.FiniteStateActionEnum.StopAbort, ""))
     End Function
 
 #End Region

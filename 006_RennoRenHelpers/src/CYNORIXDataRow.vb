@@ -331,6 +331,7 @@ Public Class CYNORIXDataRow
 
   Public Sub New(ByVal rb As DataRowBuilder)
     MyBase.New(rb)
+    dcFiniteStateColumn = Me.Table.Columns.OfType(Of CYNORIXFiniteStateColumn)().LastOrDefault()
   End Sub
 
 #End Region

@@ -110,6 +110,19 @@ Public Class CYNORIXDataSet
     End Property
 
     ''' <summary>
+    ''' Hämta/ställ in tabelladapter för en specifik datatabell, som TableAdapter(dtDataTable).
+    ''' </summary>
+    <Browsable(False)> _
+    Default Public Property Item(ByVal dtDataTable As DataTable) As CYNORIXTableAdapter
+        Get
+            Return Me.TableAdapter(dtDataTable)
+        End Get
+        Set(ByVal value As CYNORIXTableAdapter)
+            Me.TableAdapter(dtDataTable) = value
+        End Set
+    End Property
+
+    ''' <summary>
     ''' Hur schemat sätts.
     ''' </summary>
     Public Overrides Property SchemaSerializationMode As SchemaSerializationMode = SchemaSerializationMode.IncludeSchema

@@ -183,6 +183,8 @@ Public MustInherit Class CYNORIXDataTable(Of T)
             Me.dcRevisionDate.RevisionDate = True
         End If
 
+        dcFiniteStateColumn = Me.Columns.OfType(Of CYNORIXFiniteStateColumn)().LastOrDefault()
+
         If bCreateRowIndex Then
             'Lagra icke-fysisk kolumn med index på raden.
             Dim dcRowIndex As CYNORIXDataColumn

@@ -269,7 +269,7 @@ Public Class CYNORIXWinNavigatorDataTable
                                             True,
                                             False,
                                             True,
-                                            CYNORIXDataRow.OrderByEnum.Ascending,
+                                            CYNORIXDataRow.OrderByEnum.Asc,
                                             0UI,
                                             Nothing,
                                             True,
