@@ -138,11 +138,10 @@ Public Class Tjänsteinställning
             export.AppendNode("exporterakunder", CStr(IIf(i.ExporteraKunder, "Ja", "Nej")))
             export.AppendNode("exporteraförsäljningshistorik", CStr(IIf(i.ExporteraFörsäljningshistorik, "Ja", "Nej")))
             export.AppendNode("klient", CStr(i.Klient))
-            ' This branch must match the one in FrånXmlDocument, so a job either has avanceini or
-            ' has the separate connection elements.
-            If i.AvanceIni.Length > 0 Then
-                export.AppendNode("avanceini", i.AvanceIni)
-            Else
+            ' FrånXmlDocument reads avanceini on every job, so it is always written; the connection
+            ' elements only when it is empty.
+            export.AppendNode("avanceini", i.AvanceIni)
+            If i.AvanceIni.Length = 0 Then
                 export.AppendNode("databasprefix", i.Databasprefix)
                 export.AppendNode("databastyp", i.Databastyp_Fakt)
                 export.AppendNode("databastyplic", i.Databastyp_Lic)
