@@ -1,5 +1,5 @@
--- Example Avance invoicing database (fakt) for the OLE DB stand-in: the tables and columns the
--- statistics export reads, a few rows each. Made with: sqlite3 fakt001.db < fakt.sql
+-- Stand-in for an Avance invoicing (fakt) database, run by the OLE DB stand-in: the tables and columns
+-- the statistics export reads, a few rows each. Made with: sqlite3 fakt001.db < fakt.sql
 -- Registerversion 170 or above selects the id-based sales export, below 170 the number band.
 -- ArtLev.Primär holds 1 as SQL Server's bit does; a Jet file keeps True as -1 (see jet.sql).
 CREATE TABLE Version (Registerversion INT);
