@@ -66,7 +66,7 @@ Implements System.Collections.IDictionary.Clear
     End Sub
 
     Public Overloads Function Contains(ByVal item As KeyValuePair(Of TKey, TValue)) As Boolean
-        Return DataSource.Contains(item)
+        Return Collection.Contains(item)
     End Function
 
     Public Overloads Function Contains(ByVal key As Object) As Boolean _
@@ -86,7 +86,7 @@ Implements System.Collections.IDictionary.Contains
     ''' assertion, not as a test.
     ''' </summary>
     Public Function Exists(ByVal item As KeyValuePair(Of TKey, TValue)) As Boolean
-        If Not DataSource.Contains(item) Then
+        If Not Collection.Contains(item) Then
             Throw New ArgumentException("Värdet {" + item.Key.ToString + ", " + item.Value.ToString + "} saknas listan [" + GetListName() + "].")
         Else
             Return True
@@ -139,7 +139,7 @@ Implements System.Collections.IDictionary.GetEnumerator
     ''' Removes by key only; the value of the pair is ignored. Returns False whenever AllowDelete is
     ''' False.
     ''' </summary>
-    Public Overloads Function Remove(ByVal item As KeyValuePair(Of Object, String)) As Boolean
+    Public Overloads Function Remove(ByVal item As KeyValuePair(Of TKey, TValue)) As Boolean
         If AllowDelete Then
             Return DataSource.Remove(item.Key)
         Else

@@ -388,7 +388,7 @@ Public MustInherit Class CYNORIXDataTable(Of T)
                         ' The comparison rule follows the type of the value now in the row,
                         ' not the column type. A DBNull current value falls through to the
                         ' text comparison, where an empty proposed value counts as equal.
-                        If drRow.Item(dcColumn.ColumnName).GetType.FullName = GetType(DateTime).FullName Then
+                        If CType(drRow, DataRow).Item(dcColumn.ColumnName).GetType.FullName = GetType(DateTime).FullName Then
                             If String.IsNullOrEmpty(dicValues.Values(sLoop)) Then
                                 oProposedValue = Nothing
                                 bEquals = (drRow.Item(dcColumn.ColumnName) Is Nothing)
@@ -396,12 +396,12 @@ Public MustInherit Class CYNORIXDataTable(Of T)
                                 oProposedValue = dNewTime
                                 bEquals = drRow.Item(dcColumn.ColumnName).Equals(oProposedValue)
                             End If
-                        ElseIf drRow.Item(dcColumn.ColumnName).GetType.FullName = GetType(String).FullName Then
+                        ElseIf CType(drRow, DataRow).Item(dcColumn.ColumnName).GetType.FullName = GetType(String).FullName Then
                             bEquals = drRow.Item(dcColumn.ColumnName).Equals(oProposedValue)
                         Else
                             ' Other types compare as text. For example, a stored Long 5 equals
                             ' a proposed "5", so nothing is written.
-                            bEquals = (drRow.Item(dcColumn.ColumnName).ToString = oProposedValue)
+                            bEquals = (CType(drRow, DataRow).Item(dcColumn.ColumnName).ToString = oProposedValue)
                         End If
                         ' Equal values are skipped, so they raise no events and cause no state
                         ' change.

@@ -18,7 +18,7 @@ Public Class CYNORIXFiniteStateColumn
                    Optional ByVal eColumnMapping As MappingType = MappingType.Element)
         ' Arguments are positional and must stay in the base constructor's order. Moving one
         ' literal shifts the meaning of every later argument.
-        MyBase.New(sColumnName, _
+        MyBase.New(sColumnName, sCaption, _
                    dataType, _
                    -1, _
                    oDefaultValue, _

@@ -523,11 +523,11 @@ Public Class CYNORIXLogging
         ' Write applies the LoggFileLevel check itself. The box is shown whatever the level.
         Write(eLoggLevel, oMessageObject)
         ' After wrapping, exError.InnerException is the original exception, so the loop starts
-        ' below it. sExText ends up holding the innermost message.
+        ' below it. sExText collects the messages of the exceptions below the original.
         If exError IsNot Nothing AndAlso exError.InnerException IsNot Nothing Then
             exBase = exError.InnerException.InnerException
             While exBase IsNot Nothing
-                sExText = Environment.NewLine & exBase.Message
+                sExText &= Environment.NewLine & exBase.Message
                 exBase = exBase.InnerException
             End While
         End If

@@ -1,0 +1,75 @@
+Imports System.Data
+Imports System.Xml
+Imports RennoRen.Helpers
+Imports Xunit
+
+Namespace TypedData
+
+    Public Class DataSetTests
+
+        Private Const InvoicesXml As String =
+            "<InvoiceDataSet>" &
+            "<Invoices><InvoiceId>10</InvoiceId><Customer>Kalle</Customer><State>1</State>" &
+            "<Lines><LineId>1</LineId><Article>Skruv</Article></Lines>" &
+            "<Lines><LineId>2</LineId><Article>Mutter</Article></Lines>" &
+            "</Invoices>" &
+            "<Invoices><InvoiceId>11</InvoiceId><Customer>Olle</Customer></Invoices>" &
+            "</InvoiceDataSet>"
+
+        <Fact>
+        Public Sub TypedDataSetHoldsTablesAdaptersAndNestedRelation()
+            Dim ds As New InvoiceDataSet()
+            Assert.Equal("InvoiceDataSet", ds.DataSetName)
+            Assert.Equal({"Invoices", "Lines"}, ds.Tables.Cast(Of DataTable).Select(Function(t) t.TableName).ToArray())
+            Assert.IsType(Of InvoiceTableAdapter)(ds.TableAdapter(ds.Lines))
+            Assert.NotSame(ds.TableAdapter(ds.Invoices), ds.TableAdapter(ds.Lines))
+            Assert.Same(ds.TableAdapter(ds.Invoices), ds(ds.Invoices))
+            Assert.Same(ds.TableAdapter(ds.Invoices), ds.TableAdapter())
+            Assert.Same(ds.TableAdapter(ds.Lines), ds.Lines.TableAdapter)
+            Assert.Null(ds.TableAdapter(New InvoiceDataTable()))
+            Dim relation = ds.Relations("FK_Lines_Invoices")
+            Assert.True(relation.Nested)
+        End Sub
+
+        <Fact>
+        Public Sub SecondRelationBetweenTheSameTablesIsRefused()
+            Dim ds As New InvoiceDataSet()
+            Assert.Throws(Of DuplicateNameException)(Sub() ds.AddRelation(ds.Invoices.Columns("InvoiceId"), ds.Lines.Columns("LineId")))
+        End Sub
+
+        <Fact>
+        Public Sub ReadXmlLoadsRowsWithIndexDefaultsAndChildren()
+            Dim ds As New InvoiceDataSet()
+            Dim doc As New XmlDocument()
+            doc.LoadXml(InvoicesXml)
+            ds.ReadXml(doc)
+
+            Assert.Equal(2, ds.Invoices.Count)
+            Dim kalle = ds.Invoices.FindRow(New Object() {10})
+            Dim olle = ds.Invoices.FindRow(New Object() {11})
+            Assert.Equal({"Skruv", "Mutter"}, kalle.GetChildRows("Lines").Select(Function(r) CStr(r("Article"))).ToArray())
+            Assert.Same(kalle, CType(kalle.GetChildRows(ds.Lines)(0), CYNORIXDataRow).GetParentRow("Invoices"))
+            ' Row numbers are given while reading; defaults fill what the XML left out.
+            Assert.Equal({1UL, 2UL}, {kalle.RowIndexNumber, olle.RowIndexNumber})
+            Assert.Equal(1, kalle("State"))
+            ' A missing state takes the state column's default.
+            Assert.Equal(0, olle("State"))
+            Assert.Equal(DataRowState.Unchanged, olle.RowState)
+            Assert.Equal(4UL, ds.TotalRowsCount())
+        End Sub
+
+        <Fact>
+        Public Sub ReadXmlNodeReadsFromANodeAndIgnoresALeaf()
+            Dim ds As New InvoiceDataSet()
+            Dim doc As New XmlDocument()
+            doc.LoadXml("<Export><Leaf/>" & InvoicesXml & "</Export>")
+            ds.ReadXmlNode(doc.DocumentElement.SelectSingleNode("Leaf"))
+            Assert.Equal(0UL, ds.TotalRowsCount())
+            ds.ReadXmlNode(doc.DocumentElement.SelectSingleNode("InvoiceDataSet"))
+            Assert.Equal(2, ds.Invoices.Count)
+            Assert.Equal(2, ds.Lines.Count)
+        End Sub
+
+    End Class
+
+End Namespace
