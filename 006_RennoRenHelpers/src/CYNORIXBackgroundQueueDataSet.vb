@@ -303,13 +303,13 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
         End Set
     End Property
 
-    Public Property QueueStateCode As Threading.ThreadState
+    Public Property QueueStateCode As QueueStateChangedEventArgs.FiniteStateEnum
         Get
-            ' The column is typed as ThreadState and defaults to Unstarted in InitClass.
+            ' The column is typed as the queue state and defaults to Unstarted in InitClass.
             Return Me.Item(COL_QUEUE_STATE_CODE)
         End Get
 
-        Set(ByVal Value As Threading.ThreadState)
+        Set(ByVal Value As QueueStateChangedEventArgs.FiniteStateEnum)
             Me.Item(COL_QUEUE_STATE_CODE) = Value
         End Set
     End Property
@@ -372,7 +372,7 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
     Private _workThread As Threading.Thread = Nothing
 
     ''' <summary>Arbetstråd för jobbkö</summary>
-    Private Property workThread As Threading.Thread
+    Friend Property workThread As Threading.Thread
         Get
             Return _workThread
         End Get
@@ -718,7 +718,7 @@ Public Class CYNORIXBackgroundQueueDataTable
     ''' <summary>
     ''' Application logger som skriver till placering specifierad i "NLog.config".
     ''' </summary>
-    Private _logger As Logger = LogManager.GetCurrentClassLogger()
+    Private Shared _logger As Logger = LogManager.GetCurrentClassLogger()
 
 #End Region
 
@@ -900,7 +900,7 @@ Public Class CYNORIXBackgroundQueueDataTable
             Columns.Add(New CYNORIXDataColumn(CYNORIXBackgroundQueueDataRow.COL_STOP_DATE_TIME, "Stopp datum/tid", GetType(Date)))
             Columns.Add(New CYNORIXDataColumn(CYNORIXBackgroundQueueDataRow.COL_PRIORITY_CODE, "Prioritetskod", GetType(Threading.ThreadPriority), , Threading.ThreadPriority.Normal))
             Columns.Add(New CYNORIXDataColumn(CYNORIXBackgroundQueueDataRow.COL_QUEUE_ACTIVITY_CODE, "Aktivitetskod", GetType(Short)))
-            Columns.Add(New CYNORIXFiniteStateColumn(CYNORIXBackgroundQueueDataRow.COL_QUEUE_STATE_CODE, "Statuskod", GetType(Threading.ThreadState), Threading.ThreadState.Unstarted))
+            Columns.Add(New CYNORIXFiniteStateColumn(CYNORIXBackgroundQueueDataRow.COL_QUEUE_STATE_CODE, "Statuskod", GetType(QueueStateChangedEventArgs.FiniteStateEnum), QueueStateChangedEventArgs.FiniteStateEnum.Unstarted))
             Columns.Add(New CYNORIXDataColumn(CYNORIXBackgroundQueueDataRow.COL_QUEUE_ERROR_TEXT, "Felmeddelande", GetType(String), 250))
 
             ' The base initialisation runs after all queue columns and the key exist.

@@ -16,7 +16,7 @@ Public Class Worker
     Dim intRandom As New Random(Now.Millisecond)
     Dim iTick As Integer
     Dim eAction As QueueStateChangedEventArgs.FiniteStateActionEnum = QueueStateChangedEventArgs.FiniteStateActionEnum.None
-    Dim drRow As CYNORIXBackgroundQueueDataRow
+    Public Property drRow As CYNORIXBackgroundQueueDataRow
 
     #Region "Egenskaper"
     'ServiceFile
@@ -51,6 +51,7 @@ Public Class Worker
         If workThread Is Nothing Then
             workThread = New Thread(AddressOf DoWork)
         End If
+        drRow.workThread = workThread
         drRow.StartWait()
     End Sub
 
@@ -83,6 +84,7 @@ Public Class Worker
         Catch ex As ThreadAbortException
             ' Genom StopWork avbryts tråden vilket kastar denna exception
             _logger.Info("Bakgrundskö " + workThread.Name + " stoppades normalt")
+            Thread.ResetAbort()
         Catch ex As ThreadInterruptedException
         Catch ex As Exception
             ' Tråden avslutar med exception
