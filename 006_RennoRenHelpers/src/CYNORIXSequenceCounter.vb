@@ -175,9 +175,9 @@ Public Class CYNORIXSequenceCounter
     ''' <returns>Sekvensnumret.</returns>
     Public Shared Function GetNextSequenceCounter(ByVal taCallingAdapter As CYNORIXTableAdapter, ByVal dcSequence As CYNORIXSequenceCounterColumn, ByVal iNumberOfRows As Integer, ByRef iStepValue As Integer, Optional ByRef bGetMax As Boolean = False) As Long
 
-        ' Advances the sequence by iNumberOfRows steps, saves it and returns the new counter
-        ' value. The caller's connection string is copied first, which also creates the shared
-        ' adapter that FillAndFindBySequenceName reads.
+        ' Advances the sequence by iNumberOfRows steps, saves it and returns the first number of
+        ' the reserved block. The caller's connection string is copied first, which also creates
+        ' the shared adapter that FillAndFindBySequenceName reads.
         Dim drRow As CYNORIXSequenceCounterDataRow = Nothing
 
         Try
@@ -244,7 +244,7 @@ Public Class CYNORIXSequenceCounter
             Throw ex
         End Try
 
-        Return drRow.CounterValue
+        Return drRow.CounterValue - (iNumberOfRows - 1) * iStepValue
 
     End Function
 

@@ -419,10 +419,9 @@ Public MustInherit Class CYNORIXTableAdapter
     ''' Initierar ny datasetinstans
     ''' </summary>
     Public Function CreateDatasetInstance(Optional taTableAdapter As CYNORIXTableAdapter = Nothing) As CYNORIXDataSet
-        ' The data set type is the assembly's simple name plus the adapter name with
-        ' "TableAdapter" replaced, so adapter OrdersTableAdapter in assembly Sales gives
-        ' "Sales.OrdersDataSet".
-        Dim dsDataSet As CYNORIXDataSet = CType(Reflection.Assembly.GetAssembly(Me.GetType).CreateInstance((Me.GetType.Assembly.FullName.Split(","c)(0) & "." & Me.GetType.Name).Replace("TableAdapter", "DataSet"), True), CYNORIXDataSet)
+        ' The data set type is named from the adapter's full name, as CreateTableInstance does, so
+        ' "App.OrdersDataSetTableAdapters.OrdersTableAdapter" gives "App.OrdersDataSet".
+        Dim dsDataSet As CYNORIXDataSet = CType(Reflection.Assembly.GetAssembly(Me.GetType).CreateInstance(Me.GetType.FullName.Replace("DataSetTableAdapters." & Me.GetType.Name, "DataSet"), True), CYNORIXDataSet)
         dsDataSet.TableAdapters(0) = CType(IIf(taTableAdapter Is Nothing, Me, taTableAdapter), CYNORIXTableAdapter)
         Return dsDataSet
     End Function
@@ -486,12 +485,10 @@ Public MustInherit Class CYNORIXTableAdapter
         Me.dbAdapter = adapter
         If dbCommandCollection IsNot Nothing Then
             If Me.ConnectionIsSql() Then
-                ' Visual Basic array bounds are upper bounds, so this array has Count + 1 slots.
-                ' The spare last slot stays Nothing, and AddCommand fills such a trailing empty
-                ' slot before it grows the array.
-                cmdcol = New SqlClient.SqlCommand(dbCommandCollection.Count) {}
+                ' Visual Basic array bounds are upper bounds, so Count - 1 gives one slot per command.
+                cmdcol = New SqlClient.SqlCommand(dbCommandCollection.Count - 1) {}
             Else
-                cmdcol = New OleDb.OleDbCommand(dbCommandCollection.Count) {}
+                cmdcol = New OleDb.OleDbCommand(dbCommandCollection.Count - 1) {}
             End If
             For i = 0 To dbCommandCollection.Count - 1
                 cmdcol(i) = CopyCommand(dbCommandCollection(i), dbConnection)
@@ -670,7 +667,7 @@ Public MustInherit Class CYNORIXTableAdapter
 
             Dim startrowindexparam As Common.DbParameter
             If dbCommand.Parameters IsNot Nothing AndAlso dbCommand.Parameters.Contains(PAR_START_ROW_INDEX) Then
-                startrowindexparam = Adapter.SelectCommand.Parameters(PAR_START_ROW_INDEX)
+                startrowindexparam = dbCommand.Parameters(PAR_START_ROW_INDEX)
             Else
                 startrowindexparam = NewParameter(PAR_START_ROW_INDEX, GetType(Long))
                 dbCommand.Parameters.Add(startrowindexparam)
@@ -678,7 +675,7 @@ Public MustInherit Class CYNORIXTableAdapter
 
             Dim maxpagingrowsparam As Common.DbParameter
             If dbCommand.Parameters IsNot Nothing AndAlso dbCommand.Parameters.Contains(PAR_MAX_PAGING_ROWS) Then
-                maxpagingrowsparam = Adapter.SelectCommand.Parameters(PAR_MAX_PAGING_ROWS)
+                maxpagingrowsparam = dbCommand.Parameters(PAR_MAX_PAGING_ROWS)
             Else
                 maxpagingrowsparam = NewParameter(PAR_MAX_PAGING_ROWS, GetType(Long))
                 dbCommand.Parameters.Add(maxpagingrowsparam)
@@ -1322,9 +1319,10 @@ Public MustInherit Class CYNORIXTableAdapter
         If String.IsNullOrEmpty(ConnectionString) Then
             Return True
         Else
-            ' Any string without ".JET." counts as SQL Server, including an empty one. A
-            ' "Provider=Microsoft.Jet.OLEDB.4.0" string counts as OLE DB.
-            Return ConnectionString.ToUpper.IndexOf(".JET.") < 0
+            ' Any string without ".JET." or ".ACE." counts as SQL Server. A
+            ' "Provider=Microsoft.Jet.OLEDB.4.0" string, or the ACE one that BuildConnectionString
+            ' writes, counts as OLE DB.
+            Return ConnectionString.ToUpper.IndexOf(".JET.") < 0 AndAlso ConnectionString.ToUpper.IndexOf(".ACE.") < 0
         End If
     End Function
 
@@ -1654,6 +1652,8 @@ Public MustInherit Class CYNORIXTableAdapter
 
     Public Overridable Function ExecuteCount(Optional dbCommand As Common.DbCommand = Nothing) As Long
         If dbCommand Is Nothing Then dbCommand = DefaultCommand
+        ' The command's own text is put back after counting, so the default select still selects.
+        Dim sCommandText As String = dbCommand.CommandText
         If String.IsNullOrEmpty(dbCommand.CommandText) Then
             ' Empty text is replaced by the table name before wrapping.
             dbCommand.CommandText = DefaultTable.TableName
@@ -1662,7 +1662,8 @@ Public MustInherit Class CYNORIXTableAdapter
         If Not dbCommand.CommandText.ToUpper.Contains("COUNT(") Then
             dbCommand.CommandText = "SELECT COUNT(*) FROM (" & dbCommand.CommandText & ")"
         End If
-        Return CType(ExecuteScalar(dbCommand, 0), Long)
+        ExecuteCount = CType(ExecuteScalar(dbCommand, 0), Long)
+        dbCommand.CommandText = sCommandText
     End Function
 
     Public Overridable Function ExecuteCount(ByVal sCommandText As String, Optional colParameters As Common.DbParameterCollection = Nothing) As Long
@@ -1720,8 +1721,8 @@ Public MustInherit Class CYNORIXTableAdapter
 
     Protected Friend Function AdapterUpdate(drRow As DataRow) As Integer
         ' Overloads are picked by the static type, so an CYNORIXDataRow passed as a DataRow lands here
-        ' and its dates are not stamped. Update(DataRow) and Update(DataRow()) call these plain
-        ' overloads.
+        ' and its dates are not stamped. Update(DataRow) and Update(DataRow()) hand CYNORIXDataRow
+        ' rows to the stamping overloads.
         Return Adapter.Update(New DataRow() {drRow})
     End Function
 
@@ -1816,7 +1817,7 @@ Public MustInherit Class CYNORIXTableAdapter
         Try
             If dataRow IsNot Nothing Then
                 UpdateSequence(New DataRow() {dataRow}, -1)
-                iResp = AdapterUpdate(dataRow)
+                iResp = If(TypeOf dataRow Is CYNORIXDataRow, AdapterUpdate(CType(dataRow, CYNORIXDataRow)), AdapterUpdate(dataRow))
             End If
         Catch ex As Exception
             _logger.ErrorException("Fel vid uppdatering av tabell i databasen. " & DebugCommandString(Adapter.UpdateCommand), ex)
@@ -1834,7 +1835,7 @@ Public MustInherit Class CYNORIXTableAdapter
         Try
             If dataRows IsNot Nothing AndAlso dataRows.Count > 0 Then
                 UpdateSequence(dataRows, -1)
-                iResp = AdapterUpdate(dataRows)
+                iResp = If(dataRows.All(Function(r) TypeOf r Is CYNORIXDataRow), AdapterUpdate(dataRows.Cast(Of CYNORIXDataRow).ToArray()), AdapterUpdate(dataRows))
             End If
         Catch ex As Exception
             _logger.ErrorException("Fel vid uppdatering av tabell i databasen. " & DebugCommandString(Adapter.UpdateCommand), ex)

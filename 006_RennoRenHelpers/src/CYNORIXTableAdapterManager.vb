@@ -122,7 +122,7 @@ Public Class CYNORIXTableAdapterManager
         For Each table In dataSet.Tables
             taTableAdapter = dataSet(table)
             If taTableAdapter IsNot Nothing Then
-                updatedRows = dataSet.Table.[Select](Nothing, Nothing, DataViewRowState.ModifiedCurrent)
+                updatedRows = table.[Select](Nothing, Nothing, DataViewRowState.ModifiedCurrent)
 
                 ' Rows already sent as inserts in this call are dropped here, so they are not
                 ' written a second time as updates.
@@ -156,7 +156,7 @@ Public Class CYNORIXTableAdapterManager
         For Each table In dataSet.Tables
             taTableAdapter = dataSet(table)
             If taTableAdapter IsNot Nothing Then
-                addedRows = dataSet.Table.[Select](Nothing, Nothing, DataViewRowState.Added)
+                addedRows = table.[Select](Nothing, Nothing, DataViewRowState.Added)
                 If addedRows IsNot Nothing AndAlso addedRows.Length > 0 Then
                     result += taTableAdapter.AdapterUpdate(addedRows)
                     allAddedRows.AddRange(addedRows)
@@ -183,7 +183,7 @@ Public Class CYNORIXTableAdapterManager
         For Each table In dataSet.Tables
             taTableAdapter = dataSet(table)
             If taTableAdapter IsNot Nothing Then
-                deletedRows = dataSet.Table.[Select](Nothing, Nothing, DataViewRowState.Deleted)
+                deletedRows = table.[Select](Nothing, Nothing, DataViewRowState.Deleted)
                 If deletedRows IsNot Nothing AndAlso deletedRows.Length > 0 Then
                     result += taTableAdapter.AdapterUpdate(deletedRows)
                     allChangedRows.AddRange(deletedRows)
@@ -354,8 +354,8 @@ Public Class CYNORIXTableAdapterManager
                         taTableAdapter.Connection = CType(workConnection, System.Data.SqlClient.SqlConnection)
                         taTableAdapter.Transaction = CType(transaction, System.Data.SqlClient.SqlTransaction)
                     Else
-                        taTableAdapter.Connection = CType(workConnection, System.Data.OleDb.OleDbConnection)
-                        taTableAdapter.Transaction = CType(transaction, System.Data.OleDb.OleDbTransaction)
+                        taTableAdapter.Connection = CType(workConnection, OleDb.OleDbConnection)
+                        taTableAdapter.Transaction = CType(transaction, OleDb.OleDbTransaction)
                     End If
                     ' Rows must keep their RowState until the whole batch has committed. With this
                     ' flag on, each adapter call would accept its rows at once, and a later
@@ -439,7 +439,7 @@ Public Class CYNORIXTableAdapterManager
                     If taTableAdapter.ConnectionIsSql() Then
                         taTableAdapter.Connection = CType(cachedConnections(taTableAdapter), System.Data.SqlClient.SqlConnection)
                     Else
-                        taTableAdapter.Connection = CType(cachedConnections(taTableAdapter), System.Data.OleDb.OleDbConnection)
+                        taTableAdapter.Connection = CType(cachedConnections(taTableAdapter), OleDb.OleDbConnection)
                     End If
                     taTableAdapter.Transaction = Nothing
                 End If

@@ -1,6 +1,6 @@
 // Stand-in for OLE DB commands and parameters (System.Data.OleDb), run on SQLite through
 // Mono.Data.Sqlite. The SQL is run as given; only what SQLite lacks is translated: ISNULL calls,
-// SELECT TOP n, Jet's #yyyy-MM-dd# literals and, on Jet files, True as -1. '?' markers take the
+// SELECT TOP n, Jet's #date# literals and, on Jet files, True as -1. '?' markers take the
 // parameters in order, @name markers by name.
 using System;
 using System.Collections;
@@ -76,11 +76,15 @@ namespace OleDb
             for (int i = 0; i < parts.Length; i += 2)
             {
                 parts[i] = Regex.Replace(parts[i], @"\bISNULL\s*\(", "oledb_isnull(", RegexOptions.IgnoreCase);
-                parts[i] = Regex.Replace(parts[i], @"#(\d{4}-\d{2}-\d{2})#", "'$1 00:00:00'");
+                parts[i] = Regex.Replace(parts[i], @"#(\d{1,4}[-/]\d{1,2}[-/]\d{1,4}(?: \d{1,2}:\d{2}(?::\d{2})?(?: [AP]M)?)?)#", JetDate);
                 if (jet) parts[i] = Regex.Replace(parts[i], @"\bTrue\b", "-1", RegexOptions.IgnoreCase);
             }
             return MoveTopToLimit(string.Concat(parts));
         }
+
+        /// <summary>A Jet date literal (#yyyy-MM-dd#, or #M/d/yyyy# as Jet reads it, with or without a time) as SQLite's text.</summary>
+        private static string JetDate(Match m) =>
+            DateTime.Parse(m.Groups[1].Value, System.Globalization.CultureInfo.InvariantCulture).ToString("\\'yyyy-MM-dd HH:mm:ss\\'");
 
         /// <summary>SELECT TOP n ... becomes SELECT ... LIMIT n at the end of that SELECT.</summary>
         private static string MoveTopToLimit(string sql)
@@ -110,6 +114,19 @@ namespace OleDb
             ParameterName = name;
         }
 
+        public OleDbParameter(string name, OleDbType dataType) : this(name) { }
+
+        public OleDbParameter(string name, OleDbType dataType, int size, ParameterDirection direction, bool isNullable,
+            byte precision, byte scale, string sourceColumn, DataRowVersion sourceVersion, object value) : this(name)
+        {
+            Size = size;
+            Direction = direction;
+            IsNullable = isNullable;
+            SourceColumn = sourceColumn;
+            SourceVersion = sourceVersion;
+            Value = value;
+        }
+
         public override DbType DbType { get; set; } = DbType.Object;
         public override ParameterDirection Direction { get; set; } = ParameterDirection.Input;
         public override bool IsNullable { get; set; }
@@ -121,6 +138,17 @@ namespace OleDb
         public override object Value { get; set; }
         public override void ResetDbType() => DbType = DbType.Object;
     }
+
+    /// <summary>The OLE DB types the project names (values as OLE DB has them); SQLite types by value.</summary>
+    public enum OleDbType
+    {
+        SmallInt = 2, Integer = 3, Single = 4, Double = 5, Date = 7, IDispatch = 9, Boolean = 11, Variant = 12,
+        Decimal = 14, TinyInt = 16, UnsignedSmallInt = 18, UnsignedInt = 19, BigInt = 20, UnsignedBigInt = 21,
+        Guid = 72, Binary = 128, Char = 129, VarChar = 200
+    }
+
+    /// <summary>Fill and Update as ADO.NET's DbDataAdapter does them, with the commands above.</summary>
+    public class OleDbDataAdapter : DbDataAdapter { }
 
     public class OleDbParameterCollection : DbParameterCollection
     {
