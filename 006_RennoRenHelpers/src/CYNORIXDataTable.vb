@@ -184,6 +184,7 @@ Public MustInherit Class CYNORIXDataTable(Of T)
         End If
 
         dcFiniteStateColumn = Me.Columns.OfType(Of CYNORIXFiniteStateColumn)().LastOrDefault()
+        dcSequenceColumn = Me.Columns.OfType(Of CYNORIXSequenceCounterColumn)().LastOrDefault()
 
         If bCreateRowIndex Then
             'Lagra icke-fysisk kolumn med index på raden.

@@ -32,7 +32,7 @@ Public Class SequenceCounterTests
     Public Sub GetNextSequenceCounter_StartsANewSequence_OrContinuesFromTheColumnsMaximum()
         Shop.NewDatabase()
         Dim ta As New InvoiceTableAdapter
-        Dim column As CYNORIXSequenceCounterColumn = CType(New InvoiceDataTable().Columns("InvoiceNo"), CYNORIXSequenceCounterColumn)
+        Dim column As CYNORIXSequenceCounterColumn = New InvoiceDataTable().SequenceColumn
         Dim stepValue As Integer
         Assert.Equal(1L, CYNORIXSequenceCounter.GetNextSequenceCounter(ta, column, 3, stepValue))
         Assert.Equal(1, stepValue)
