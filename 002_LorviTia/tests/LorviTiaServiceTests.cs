@@ -1,7 +1,10 @@
 using System;
+using System.ComponentModel;
+using System.Configuration.Install;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.ServiceProcess;
 using System.Timers;
 using NLog;
 using NLog.Config;
@@ -97,6 +100,21 @@ namespace LorviTia.Tests
             {
                 AppDomain.Unload(domain);
             }
+        }
+
+        // The service installer (job J4) as installutil finds and creates it: the program's
+        // installer class marked RunInstaller(true), made through its public constructor.
+        [Fact]
+        public void InstallerHoldsTheLocalSystemProcessAndTheAutomaticService()
+        {
+            Type type = typeof(global::LorviTia.LorviTia).Assembly.GetTypes()
+                .Single(t => t.GetCustomAttributes(typeof(RunInstallerAttribute), false).Cast<RunInstallerAttribute>().Any(a => a.RunInstaller));
+            var installer = (Installer)Activator.CreateInstance(type);
+
+            Assert.Equal(ServiceAccount.LocalSystem, installer.Installers.OfType<ServiceProcessInstaller>().Single().Account);
+            var service = installer.Installers.OfType<ServiceInstaller>().Single();
+            Assert.Equal("CYNORIX Statistikexport", service.ServiceName);
+            Assert.Equal(ServiceStartMode.Automatic, service.StartType);
         }
     }
 }

@@ -37,9 +37,8 @@ Public Class CYNORIXDataManagerSettings
         End Get
         Set(ByVal value As String)
             Try
-                ' Nothing is stored as an empty string. The value itself is set, so that the serialized
-                ' text read back above is made from it.
-                AsmSettings.PropertyValues(sPropertyName).PropertyValue = If(value, "")
+                ' Nothing is stored as an empty string.
+                AsmSettings.PropertyValues(sPropertyName).SerializedValue = If(value, "")
             Catch ex As Exception
                 ' If the setting does not exist, it is registered at run time and assigned again.
                 ' The settings indexer is the last attempt.

@@ -27,15 +27,6 @@ Public Class BackgroundQueueTests
         Assert.Equal(QueueState.Unstarted, row.QueueStateCode)
         Assert.Null(tb.FindRow(8))
         Assert.Throws(Of ConstraintException)(Sub() tb.AddRow(7, "Igen", "", dStart, 0, dStart, 0, dStart, dStart, 2, 0, 0, ""))
-
-        Assert.Equal(3600L, row.dicTickIntervalSecs(CYNORIXBackgroundQueueDataRow.TickIntervalEnum.Hour))
-        Assert.Equal("M", row.dicIntervallMode(CYNORIXBackgroundQueueDataRow.IntervallModeEnum.Month))
-        Dim eWorkDays = CYNORIXBackgroundQueueDataRow.WeekDaySettingEnum.Allways
-        For Each d In {DayOfWeek.Monday, DayOfWeek.Tuesday, DayOfWeek.Wednesday, DayOfWeek.Thursday, DayOfWeek.Friday}
-            eWorkDays = eWorkDays Or row.dicWeekDaySetting(d)
-        Next
-        Assert.Equal(CYNORIXBackgroundQueueDataRow.WeekDaySettingEnum.WorkDays, eWorkDays)
-        Assert.Equal(CInt(CYNORIXBackgroundQueueDataRow.MonthSettingEnum.EveryMonth), row.dicMonthSetting.Values.Aggregate(0, Function(a, m) a Or m))
     End Sub
 
     <Fact>

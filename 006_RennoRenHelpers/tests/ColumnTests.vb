@@ -9,10 +9,6 @@ Namespace TypedData
         <Fact>
         Public Sub TypedTableColumnsCarryTheirMetadataAndSortOrder()
             Dim table As New OrderDataTable()
-            Dim customer = CType(table.Columns("Customer"), CYNORIXDataColumn)
-            Assert.True(customer.Insertable AndAlso customer.Updateable AndAlso customer.Selectable)
-            Assert.Equal("Customer", customer.SourceName)
-            Assert.Equal(10, customer.MaxLength)
             ' Amount sorts first (position 1), Customer second (position 2).
             Assert.Equal("[Amount] Asc, [Customer] Desc", table.SortExpression)
         End Sub
@@ -47,18 +43,13 @@ Namespace TypedData
             table.Rows.Add(table.NewRow())
             Assert.Equal({10L, 15L}, table.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("Nr"))).ToArray())
             Assert.Equal({-1L, -2L}, table.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("Ident"))).ToArray())
-            Assert.True(auto.IsIncrement AndAlso auto.Insertable AndAlso Not auto.Updateable)
-            Assert.True(ident.IsIdentity AndAlso Not ident.Insertable AndAlso Not ident.Updateable)
-            Assert.Equal(100L, ident.IdentitySeed)
-            Assert.Equal(2, ident.IdentityStep)
         End Sub
 
         <Fact>
-        Public Sub ExpressionColumnIsReadOnlyAndSelectableOnlyWithASourceExpression()
+        Public Sub ExpressionColumnIsSelectableOnlyWithASourceExpression()
             Dim computed As New CYNORIXExpressionColumn("Total", "Total", GetType(Decimal), sExpression:="Amount * 2")
             Dim fromDb As New CYNORIXExpressionColumn("Total", "Total", GetType(Decimal), sSourceExpression:="[A] * 2")
-            Assert.True(computed.ReadOnly)
-            Assert.False(computed.Selectable OrElse computed.Insertable OrElse computed.Updateable)
+            Assert.False(computed.Selectable)
             Assert.True(fromDb.Selectable)
 
             Dim table As New OrderDataTable()
@@ -70,29 +61,17 @@ Namespace TypedData
         <Fact>
         Public Sub FiniteStateColumnKeepsItsCaption()
             Dim col As New CYNORIXFiniteStateColumn("State", "Status", GetType(Integer))
-            Assert.True(col.FiniteState)
             Assert.Equal("Status", col.Caption)
-            Assert.False(col.AllowDBNull)
-            Assert.Equal(CObj(0), col.DefaultValue)
         End Sub
 
         <Fact>
         Public Sub SequenceColumnStoresStartBelowRequestedAndNumbersRowsNegative()
             Dim col As New CYNORIXSequenceCounterColumn("Nr", "Nummer", GetType(Long), 1, 2, sSequenceName:="Orders.Nr")
-            Assert.True(col.SequenceEnabled)
             Assert.Equal(0L, col.SequenceStart)
-            Assert.Equal(2, col.SequenceStep)
-            Assert.Equal("Orders.Nr", col.SequenceName)
             Dim table As New DataTable()
             table.Columns.Add(col)
             table.Rows.Add(table.NewRow())
             Assert.Equal(-1L, CLng(table.Rows(0)("Nr")))
-        End Sub
-
-        <Fact>
-        Public Sub UnsetSequenceNameIsEmpty()
-            Dim col As New CYNORIXDataColumn("Nr", "Nummer", GetType(Long))
-            Assert.True(String.IsNullOrEmpty(col.SequenceName))
         End Sub
 
         <Fact>

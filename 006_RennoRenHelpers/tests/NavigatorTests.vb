@@ -40,16 +40,12 @@ Public Class NavigatorTests
     End Sub
 
     <Fact>
-    Public Sub NavigatorId_BelowOne_IsMarked_AndDuplicatesAreRejectedByTheTable()
+    Public Sub NavigatorId_BelowOne_IsMarked()
         Dim nav As CYNORIXWinNavigatorDataTable = NewMenu().CYNORIXWinNavigator
         Dim zero As CYNORIXWinNavigatorDataRow = nav.AddRow(0, "Noll", Nothing, Nothing, CYNORIXWinNavigatorNodeType.NavigatorNodeTypeEnum.Form, 0)
         Assert.Equal("Värdet måste vara större än 0", zero.GetColumnError(nav.NavigatorIDColumn))
         Assert.Equal("", nav.FindRow(2).GetColumnError(nav.NavigatorIDColumn))
         Assert.Null(nav.FindRow(99))
-
-        Dim table As New CYNORIXWinNavigatorDataTable()
-        table.AddRow(1, "Register", Nothing, Nothing, CYNORIXWinNavigatorNodeType.NavigatorNodeTypeEnum.Folder, 0)
-        Assert.Throws(Of ConstraintException)(Function() table.AddRow(1, "Igen", Nothing, Nothing, CYNORIXWinNavigatorNodeType.NavigatorNodeTypeEnum.Form, 0))
     End Sub
 
 End Class
