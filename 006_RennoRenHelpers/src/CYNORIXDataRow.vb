@@ -386,7 +386,7 @@ Public Class CYNORIXDataRow
           If ((Not (dcColumn.AllowDBNull)) AndAlso
               (CStr(oValue).Length < 1)) Then
             sError = "Värdet måste innehålla minst ett tecken."
-          ElseIf (CStr(oValue).Length > dcColumn.MaxLength) Then
+          ElseIf (dcColumn.MaxLength > -1) AndAlso (CStr(oValue).Length > dcColumn.MaxLength) Then
             sError = "Värdet får bara innehålla " & dcColumn.MaxLength.ToString & " tecken."
           End If
         ElseIf (dcColumn.DataType.FullName = GetType(DateTime).FullName) Then
@@ -420,17 +420,23 @@ Public Class CYNORIXDataRow
   Protected Friend Overridable Sub CalcValues(ByVal sColumnName As String)
     Dim dcColumn As DataColumn = Me.Table.Columns(sColumnName)
     ' Defaults are filled only for writable columns whose default is not DBNull, and only when
-    ' the value is null or an empty string.
-    If (dcColumn IsNot Nothing) AndAlso
+    ' the value is null or an empty string. Writing the default raises ColumnChanging, which
+    ' calls here again before the value is stored; that nested call does nothing.
+    If (Not (bCalcColumnInProgress)) AndAlso
+       (dcColumn IsNot Nothing) AndAlso
        (Not (dcColumn.ReadOnly)) AndAlso
        (Not (IsDBNull(dcColumn.DefaultValue))) Then
       Dim oValue As Object = Me.Item(sColumnName)
       If (oValue Is Nothing) OrElse
          ((dcColumn.DataType.Name = GetType(String).Name) AndAlso (String.IsNullOrEmpty(CStr(oValue)))) Then
+        bCalcColumnInProgress = True
         Me.Item(sColumnName) = dcColumn.DefaultValue
+        bCalcColumnInProgress = False
       End If
     End If
   End Sub
+
+  Dim bCalcColumnInProgress As Boolean = False
 
   Dim bCalcValuesInProgress As Boolean = False
 

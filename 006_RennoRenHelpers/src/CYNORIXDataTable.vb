@@ -30,7 +30,7 @@ Public MustInherit Class CYNORIXDataTable(Of T)
     ''' call. The handler is detached afterwards, so the table keeps no handler on the row.
     ''' Nothing arguments, or arguments without a row, do nothing.
     ''' </summary>
-    Private Sub ChangeFiniteState(eArgs As CYNORIXFiniteStateChangedEventArgs)
+    Public Sub ChangeFiniteState(eArgs As CYNORIXFiniteStateChangedEventArgs)
 
         If (Not eArgs Is Nothing AndAlso Not eArgs.Row Is Nothing) Then
             Dim dr As CYNORIXDataRow

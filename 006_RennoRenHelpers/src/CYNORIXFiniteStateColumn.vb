@@ -6,6 +6,10 @@ Public Class CYNORIXFiniteStateColumn
     Inherits CYNORIXDataColumn
 #Region "Funktioner"
     #Region "Publika funktioner"
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
     Public Sub New(ByVal sColumnName As String, _
                    ByVal sCaption As String, _
                    ByVal dataType As Type, _

@@ -151,8 +151,7 @@ Public MustInherit Class CYNORIXTableAdapter
         End Get
         Set(value As Common.DbConnection)
             ' The given object is not stored. Its string is copied, and the adapter and command
-            ' collection are rebound to it. The adapter must already exist, since dbAdapter is
-            ' read directly.
+            ' collection are rebound to it.
             CopyConnection(value)
         End Set
     End Property
@@ -468,7 +467,7 @@ Public MustInherit Class CYNORIXTableAdapter
         Else
             adapter = New OleDb.OleDbDataAdapter
         End If
-        If adapter.GetType.Name = dbAdapter.GetType.Name Then
+        If adapter.GetType.Name = Me.Adapter.GetType.Name Then
             adapter = dbAdapter
         Else
             ' A table mapping can belong to only one mapping collection, so each one is removed
@@ -1461,9 +1460,9 @@ Public MustInherit Class CYNORIXTableAdapter
 
     Public Overridable Function FillAll(dataSet As CYNORIXDataSet, Optional colCommands As Common.DbCommand() = Nothing, Optional bCalcValueColumns As Boolean = True) As ULong
         If ClearBeforeFill Then
-            For Each dataTable As DataTable In dataSet.Tables
-                dataTable.Clear()
-            Next
+            ' The data set clears its tables with its constraints held off, so a parent table
+            ' with child rows can be cleared.
+            dataSet.Clear()
             GC.Collect()
         End If
         Return CType(CYNORIXTableAdapterManager.Manager.FillAllDataTable(dataSet, Connection, colCommands, bCalcValueColumns), ULong)

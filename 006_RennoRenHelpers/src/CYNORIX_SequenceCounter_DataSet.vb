@@ -4,6 +4,10 @@ Imports NLog
 Public Class CYNORIXSequenceCounterColumn
     Inherits CYNORIXDataColumn
 
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
     ''' <summary>
     ''' Kolumn som sätts automatisk under uppdateringsbearbetningen
     ''' </summary>

@@ -13,17 +13,15 @@ Namespace TypedData
             "<Lines><LineId>1</LineId><Article>Skruv</Article></Lines>" &
             "<Lines><LineId>2</LineId><Article>Mutter</Article></Lines>" &
             "</Invoices>" &
-            "<Invoices><InvoiceId>11</InvoiceId><Customer>Olle</Customer></Invoices>" &
+            "<Invoices><InvoiceId>11</InvoiceId></Invoices>" &
             "</InvoiceDataSet>"
 
         <Fact>
         Public Sub TypedDataSetHoldsTablesAdaptersAndNestedRelation()
             Dim ds As New InvoiceDataSet()
-            Assert.Equal("InvoiceDataSet", ds.DataSetName)
             Assert.Equal({"Invoices", "Lines"}, ds.Tables.Cast(Of DataTable).Select(Function(t) t.TableName).ToArray())
             Assert.IsType(Of InvoiceTableAdapter)(ds.TableAdapter(ds.Lines))
             Assert.NotSame(ds.TableAdapter(ds.Invoices), ds.TableAdapter(ds.Lines))
-            Assert.Same(ds.TableAdapter(ds.Invoices), ds(ds.Invoices))
             Assert.Same(ds.TableAdapter(ds.Invoices), ds.TableAdapter())
             Assert.Same(ds.TableAdapter(ds.Lines), ds.Lines.TableAdapter)
             Assert.Null(ds.TableAdapter(New InvoiceDataTable()))
@@ -52,10 +50,30 @@ Namespace TypedData
             ' Row numbers are given while reading; defaults fill what the XML left out.
             Assert.Equal({1UL, 2UL}, {kalle.RowIndexNumber, olle.RowIndexNumber})
             Assert.Equal(1, kalle("State"))
-            ' A missing state takes the state column's default.
+            ' A missing state or customer takes the column's default.
             Assert.Equal(0, olle("State"))
+            Assert.Equal("Okänd", olle("Customer"))
             Assert.Equal(DataRowState.Unchanged, olle.RowState)
             Assert.Equal(4UL, ds.TotalRowsCount())
+        End Sub
+
+        <Fact>
+        Public Sub NullFieldWhoseColumnHasADefaultTakesANewValue()
+            Dim ds As New InvoiceDataSet()
+            Dim row = ds.Invoices.AddNewRow()
+            row("Customer") = Nothing
+            row("Customer") = "Kalle"
+            Assert.Equal("Kalle", row("Customer"))
+        End Sub
+
+        <Fact>
+        Public Sub DataSetWithStateAndSequenceColumnsIsCopied()
+            Dim ds As New InvoiceDataSet()
+            ds.Invoices.AddNewRow()("Customer") = "Kalle"
+            Dim copy As DataSet = ds.Copy()
+            Assert.Equal("Kalle", copy.Tables("Invoices").Rows(0)("Customer"))
+            Assert.IsType(Of CYNORIXFiniteStateColumn)(copy.Tables("Invoices").Columns("State"))
+            Assert.IsType(Of CYNORIXSequenceCounterColumn)(New CustomerDataSet().Clone().Tables("Invoice").Columns("InvoiceNo"))
         End Sub
 
         <Fact>

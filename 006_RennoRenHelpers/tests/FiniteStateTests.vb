@@ -22,6 +22,17 @@ Namespace TypedData
         End Sub
 
         <Fact>
+        Public Sub TableChangesARowsStateAndRaisesItsOwnEvent()
+            Dim table As New OrderDataTable()
+            Dim row = CType(table.AddNewRow(), OrderDataRow)
+            Dim seen As New List(Of Object)
+            AddHandler table.CYNORIXRowFiniteStateChanged, Sub(sender, e) seen.Add(e.Row)
+            table.ChangeFiniteState(New CYNORIXFiniteStateChangedEventArgs(row, OrderAction.Send))
+            Assert.Equal(New Object() {row}, seen.ToArray())
+            Assert.Equal(OrderState.Sent, CType(row.FiniteState, OrderState))
+        End Sub
+
+        <Fact>
         Public Sub ActionTheStateDoesNotAllowThrowsRaisesFiniteStateErrorAndKeepsTheState()
             Dim table As New OrderDataTable()
             Dim row = CType(table.AddNewRow(), OrderDataRow)

@@ -71,8 +71,6 @@ Namespace TypedData
 
     End Class
 
-    ' No column here has a default: inside a data set, filling a default into a null field
-    ' raises ColumnChanging again before the value lands, without end.
     Public Class InvoiceDataTable
         Inherits CYNORIXDataTable(Of InvoiceDataRow)
 
@@ -84,7 +82,7 @@ Namespace TypedData
             Dim id As New CYNORIXAutoIncrementColumn("InvoiceId", "Faktura", GetType(Integer))
             Columns.Add(id)
             Constraints.Add(New UniqueConstraint("PK_Invoices", New DataColumn() {id}, True))
-            Columns.Add(New CYNORIXDataColumn("Customer", "Kund", GetType(String), 10))
+            Columns.Add(New CYNORIXDataColumn("Customer", "Kund", GetType(String), -1, "Okänd"))
             Columns.Add(New CYNORIXFiniteStateColumn("State", "Status", GetType(Integer)))
             MyBase.InitClass()
         End Sub

@@ -5,6 +5,10 @@ Imports RennoRen.Helpers
 Imports RennoRen.Helpers.Tests.CustomerDataSetTableAdapters
 Imports Xunit
 
+' The adapters of every test class read the process-wide default connection, which the database
+' tests set: no test classes run in parallel.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' A fresh Jet-mode database (a SQLite file on the OLE DB stand-in) made from Data/shop.sql, in one
 ''' folder per test run; "shop" is set as the default connection of every adapter.
@@ -113,6 +117,8 @@ Public Class TableAdapterTests
 
         Dim ds As New CustomerDataSet
         Assert.Equal(5UL, ta.FillAll(ds))
+        ' A refill clears the related tables first.
+        Assert.Equal(5UL, ta.FillAll(ds))
         Dim all As CYNORIXDataSet = ta.GetAll(New CustomerDataSet)
         Assert.Equal(2, all.Tables("Invoice").Rows.Count)
         Assert.Equal(2, CInt(ds.Invoice.FindRow({11}).GetParentRow(ds.Relations(0))("Id")))
@@ -166,7 +172,7 @@ Public Class TableAdapterTests
         invoice = fresh.Invoice.NewRow()
         invoice("InvoiceId") = 11 : invoice("CustomerId") = 2 : invoice("InvoiceNo") = 4
         fresh.Invoice.Rows.Add(invoice)
-        Assert.ThrowsAny(Of Exception)(Function() ta.UpdateAll(fresh))
+        Assert.ThrowsAny(Of Common.DbException)(Function() ta.UpdateAll(fresh))
         Assert.Equal("Beta HB", ta.ExecuteScalar("SELECT [Name] FROM [Customer] WHERE [Id] = 2"))
         Assert.True(fresh.HasChanges())
     End Sub
@@ -199,7 +205,7 @@ Public Class TableAdapterTests
         Assert.Equal(1L, ta.ExecuteCount("SELECT COUNT(*) FROM [Customer] WHERE [Town] = 'Umeå'"))
         ' The default select still fills the table after it was counted.
         Assert.Equal(3UL, ta.Fill(New CustomerDataTable))
-        Assert.ThrowsAny(Of Exception)(Function() ta.ExecuteScalar("SELECT [Nope] FROM [Customer]"))
+        Assert.ThrowsAny(Of Common.DbException)(Function() ta.ExecuteScalar("SELECT [Nope] FROM [Customer]"))
     End Sub
 
 End Class

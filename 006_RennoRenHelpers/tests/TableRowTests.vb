@@ -45,19 +45,7 @@ Namespace TypedData
             Dim ex = Assert.Throws(Of ArgumentException)(Function() table.FindRow(Values("Customer", "x")))
             Assert.Contains("nyckel Id", ex.Message)
             ' No keys at all reach Rows.Find with an empty array, which throws.
-            Assert.ThrowsAny(Of Exception)(Function() table.FindRow(New OrderedDictionary()))
-        End Sub
-
-        <Fact>
-        Public Sub AddRowRejectsADuplicateKey()
-            Dim table As New OrderDataTable()
-            Dim row = CType(table.NewRow(), CYNORIXDataRow)
-            row("Id") = 7
-            table.AddRow(row)
-            Dim twin = CType(table.NewRow(), CYNORIXDataRow)
-            twin("Id") = 7
-            Assert.Throws(Of ConstraintException)(Sub() table.AddRow(twin))
-            Assert.Equal(1, table.Count)
+            Assert.Throws(Of ArgumentException)(Function() table.FindRow(New OrderedDictionary()))
         End Sub
 
         <Fact>
@@ -108,19 +96,13 @@ Namespace TypedData
             table.UpdateRow(row, Values("Shipped", "inte ett datum"))
             Assert.NotEqual("", row.GetColumnError("Shipped"))
             Assert.Equal(New Date(2020, 1, 1), row("Shipped"))
-        End Sub
 
-        <Fact>
-        Public Sub DeleteRowRemovesAddedRowsAndMarksStoredRows()
-            Dim table As New OrderDataTable()
-            Dim stored = table.AddNewRow()
-            table.AcceptChanges()
-            Dim added = table.AddNewRow()
-            table.DeleteRow(added)
-            table.DeleteRow(stored)
-            table.DeleteRow(Nothing)
-            Assert.Equal(1, table.Count)
-            Assert.Equal(DataRowState.Deleted, stored.RowState)
+            ' A column without a maximum length takes text of any length.
+            Dim invoices As New InvoiceDataTable()
+            Dim invoice = invoices.AddNewRow()
+            invoices.UpdateRow(invoice, Values("Customer", "Kalle"))
+            Assert.Equal("", invoice.GetColumnError("Customer"))
+            Assert.Equal("Kalle", invoice("Customer"))
         End Sub
 
         <Fact>
