@@ -135,7 +135,7 @@ namespace IxraRo.Data
         {
             // En hjälprutin för att skicka datum till datakällan
 
-            if (Microsoft.VisualBasic.Strings.InStr(Microsoft.VisualBasic.Strings.LCase(this.conn.ConnectionString), "sqlncli", Microsoft.VisualBasic.CompareMethod.Binary) > 0 | Microsoft.VisualBasic.Strings.InStr(Microsoft.VisualBasic.Strings.LCase(this.conn.ConnectionString), "sqloledb", Microsoft.VisualBasic.CompareMethod.Binary) > 0)
+            if (Microsoft.VisualBasic.Strings.InStr(Microsoft.VisualBasic.Strings.LCase(this.sConnString), "sqlncli", Microsoft.VisualBasic.CompareMethod.Binary) > 0 | Microsoft.VisualBasic.Strings.InStr(Microsoft.VisualBasic.Strings.LCase(this.sConnString), "sqloledb", Microsoft.VisualBasic.CompareMethod.Binary) > 0)
             {
                 // SQL Server providers (SQLOLEDB or SQL Native Client, found in the lowercased
                 // connection string) take dates as quoted 'yyyy-MM-dd' text.

@@ -45,6 +45,8 @@ public class DatabasKontrollerTests : IDisposable
     {
         foreach (var dk in new[] { new DatabasKontroller(dir, "CYNORIXLic"), new DatabasKontroller(dir, "CYNORIXLic", "sa", "hemligt") })
         {
+            // The date is formatted from the connection string before the database is opened too.
+            Assert.Equal("'2025-03-01'", dk.SQLDatum(new DateTime(2025, 3, 1)));
             dk.OppnaDatabas();
             Assert.Equal(ConnectionState.Open, State(dk));
             Assert.Contains("SQLOLEDB", dk.ConnectionString);
