@@ -333,16 +333,16 @@ Public Class AvanceStatDAL
                        "Art.Medelpris, " & _
                        "Lagerställe.ExportidSuffix, " & _
                        "Grupp.Namn, " & _
-                       "ArtLev.LevNr, " & _
+                       "AL.LevNr, " & _
                        "Kampanj.PortalNr " &
                    "FROM (((((FaktHstH " & _
                        "INNER JOIN FaktHstK ON FaktHstH.FakturaNr = FaktHstK.FakturaNr AND FaktHstH.OrderNr = FaktHstK.OrderNr) " & _
                        "LEFT JOIN Art ON FaktHstK.ArtikelNr = Art.ArtikelNr) " & _
                        "LEFT JOIN Lagerställe ON Lagerställe.LagerStälleID = FaktHstH.LagerStälleID) " & _
                        "LEFT JOIN Grupp ON Art.Artikelgrupp = Grupp.ArtikelGrupp) " & _
-                       "LEFT JOIN ARTLEV ON Art.Artikelnr = ArtLev.ArtikelNr) " &
+                       "LEFT JOIN (SELECT Artikelnr, Levnr FROM ArtLev WHERE Primär = True) AS AL ON Art.ArtikelNr = AL.ArtikelNr) " &
                        "LEFT JOIN Kampanj ON FaktHstK.KampanjNr = Kampanj.KampanjNr " &
-                "WHERE (FaktHstH.Fakturanr < ? OR FaktHstH.FAKTURANR > ?) AND ArtLev.Primär = -1 AND FaktHstH.Datum >= ? " &
+                "WHERE (FaktHstH.Fakturanr < ? OR FaktHstH.FAKTURANR > ?) AND FaktHstH.Datum >= ? " &
                 "ORDER BY FaktHstH.Fakturanr, Rad")
 
             ' OLE DB binds the ? markers by position, not by name. The parameters must

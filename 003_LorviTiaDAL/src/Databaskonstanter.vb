@@ -67,9 +67,9 @@ Public Class Databaskonstanter
     "ORDER BY FaktHstH.Fakturanr, Rad"
 
     ''' <summary>
-    ''' Jet needs a parenthesis around each nested join, and it stores True as -1. Because the
-    ''' supplier test sits in WHERE rather than in the join, lines whose item has no primary
-    ''' supplier row are left out here. The SQL Server form keeps those lines with a null LevNr.
+    ''' Jet needs a parenthesis around each nested join. Filtering ArtLev in the derived table
+    ''' first keeps lines whose item has no primary supplier, with a null LevNr, as the SQL
+    ''' Server form does.
     ''' </summary>
     Public Const SQL_JET_HÄMTA_FÖRSÄLJNINGSDATA_FDTDATALAGER_NUMMERSERIE = _
     "SELECT " & _
@@ -112,7 +112,7 @@ Public Class Databaskonstanter
         "Art.Medelpris, " & _
         "Lagerställe.ExportidSuffix, " & _
         "Grupp.Namn, " & _
-        "ArtLev.LevNr, " & _
+        "AL.LevNr, " & _
         "Kampanj.PortalNr " & _
     "FROM " & _
         "(((((FaktHstH INNER JOIN FaktHstK " & _
@@ -121,10 +121,9 @@ Public Class Databaskonstanter
         "LEFT JOIN Art ON FaktHstK.ArtikelNr = Art.ArtikelNr) " & _
         "LEFT JOIN Lagerställe ON Lagerställe.LagerStälleID = FaktHstH.LagerStälleID) " & _
         "LEFT JOIN Grupp ON Art.Artikelgrupp = Grupp.ArtikelGrupp) " & _
-        "LEFT JOIN ARTLEV ON Art.Artikelnr = ArtLev.ArtikelNr) " & _
+        "LEFT JOIN (SELECT Artikelnr, Levnr FROM ArtLev WHERE Primär = True) AS AL ON Art.ArtikelNr = AL.ArtikelNr) " & _
         "LEFT JOIN Kampanj ON FaktHstK.KampanjNr = Kampanj.KampanjNr " & _
     "WHERE (FaktHstH.Fakturanr < ? OR FaktHstH.FAKTURANR > ?) " & _
-    "AND ArtLev.Primär = -1 " & _
     "AND FaktHstH.Datum >= ? " & _
     "ORDER BY FaktHstH.Fakturanr, Rad"
 

@@ -81,7 +81,7 @@ Public Class AvanceStatDALTests
     End Sub
 
     <Fact>
-    Public Sub Number_band_sales_leave_out_the_band_and_Jet_only_keeps_lines_with_a_primary_supplier()
+    Public Sub Number_band_sales_leave_out_the_band_and_keep_lines_without_a_primary_supplier()
         ÖppnaSql()
         Dim sql = dal.Hämta_Försäljningsstatistik_CYNORIXDataLager_NummerSerie(1001, 1001, #1/1/2025#, "sql")
         Assert.Equal({"1002", "1003", "1003"}, Kolumn(sql, "FakturaNr"))
@@ -90,8 +90,9 @@ Public Class AvanceStatDALTests
 
         ÖppnaFiler()
         Dim jet = dal.Hämta_Försäljningsstatistik_CYNORIXDataLager_NummerSerie(1001, 1001, #1/1/2025#, "")
-        Assert.Equal({"1002", "1003"}, Kolumn(jet, "FakturaNr"))
-        Assert.Equal({"Rad-kampanj", "Vårkampanj"}, Kolumn(jet, "KampanjNamn"))
+        Assert.Equal({"1002", "1003", "1003"}, Kolumn(jet, "FakturaNr"))
+        Assert.Equal({"L100", "L100", ""}, Kolumn(jet, "LevNr"))
+        Assert.Equal({"Rad-kampanj", "Vårkampanj", ""}, Kolumn(jet, "KampanjNamn"))
     End Sub
 
     <Fact>
