@@ -51,9 +51,9 @@ namespace LorviTia
             }
             catch (Exception ex)
             {
-                // Failures here are only logged; the service still reports as started but never
-                // runs an export.
+                // Logged, then thrown on, so the service manager sees the start fail.
                 _logger.ErrorException($"Exception in OnStart.", ex);
+                throw;
             }
         }
 
@@ -71,20 +71,20 @@ namespace LorviTia
 
                 var proc = new StatistikExport();
                 proc.Exportera(strVersion, "normal");
-
+            }
+            catch (Exception ex)
+            {
+                _logger.ErrorException($"Exception in OnTimerElapsed.", ex);
+            }
+            finally
+            {
                 // Restart only when OnStop has not run meanwhile, otherwise a stop during an
-                // export would revive the schedule.
+                // export would revive the schedule. A failed export is retried on the next tick.
                 if (!_stopRequested)
                 {
                     _logger.Trace("Starting timer.");
                     _timer.Start();
                 }
-            }
-            catch (Exception ex)
-            {
-                // If the export throws, the timer is not restarted and no further runs happen
-                // until the service is restarted.
-                _logger.ErrorException($"Exception in OnTimerElapsed.", ex);
             }
         }
 

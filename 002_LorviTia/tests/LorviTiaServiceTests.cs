@@ -74,7 +74,7 @@ namespace LorviTia.Tests
             {
                 var log = LogToMemory();
                 var service = new Service();
-                service.Start();
+                try { service.Start(); } catch (ArgumentException) { }
                 var result = log.Logs.ToList();
                 result.Add("timer " + (service.Timer == null ? "none" : "created"));
                 service.Stop();
