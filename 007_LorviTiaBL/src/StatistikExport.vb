@@ -41,7 +41,6 @@ Public Class StatistikExport
     End Sub
 
     Private Sub Export_Normal(inställning As Tjänsteinställning, appVersion As String)
-        Dim iAntalKunder, iAntalRader As Integer
         Try
 
             Dim oStartTid As DateTime
@@ -49,45 +48,50 @@ Public Class StatistikExport
 
             For Each exportuppdrag As Exportuppdragdefinition In inställning.Exportuppdrag
                 If DateDiff(DateInterval.Hour, exportuppdrag.SenasteExport, Date.Now) > 0 Then
-
-                    'Starttid
-                    oStartTid = DateTime.Now
-
-                    'Öppna Avance
-                    Dim oAvanceStatDAL = Öppna_AvanceDAL(exportuppdrag)
-
-                    'Skaffa CYNORIX kundnr från licensdatabas...
-                    exportuppdrag.CYNORIXKundNr = oAvanceStatDAL.Hämta_CYNORIXKundnr_AvanceLic
-
-                    'Börja exportera...
-                    'Exportera kunder?
-                    If exportuppdrag.ExporteraKunder Then
-
-
-                        'Exportkund
-                        iAntalKunder = Exportera_Kunder(exportuppdrag, oAvanceStatDAL, inställning.Utbox)
-
-                    End If
-
-
-                    'Exportera försäljningshistorik?
-                    If exportuppdrag.ExporteraFörsäljningshistorik Then
-
-                        iAntalRader = Exportera_Försäljningshistorik(exportuppdrag, oAvanceStatDAL, inställning.Utbox)
-
-                    End If
-
-                    'Log in the NUI Log Server
-
                     Try
-                        Dim oLogService = New LorviTia.BL.LogService.LogServiceClient()
-                        oLogService.Log("YOUR_LOG_SERVICE_KEY", exportuppdrag.CYNORIXKundNr, exportuppdrag.Klient, appVersion, LorviTia.BL.LogService.ServiceType.BIExport, iAntalKunder & " customers, " & iAntalRader & " transactions transferred.")
-                    Catch ex As Exception
-                        _logger.ErrorException("Exception in Exportera. Could not send export statistics to log service.", ex)
-                    End Try
+                        Dim iAntalKunder As Integer = 0, iAntalRader As Integer = 0
 
-                    'Spara starttid som sistaExport...
-                    exportuppdrag.SenasteExport = oStartTid
+                        'Starttid
+                        oStartTid = DateTime.Now
+
+                        'Öppna Avance
+                        Dim oAvanceStatDAL = Öppna_AvanceDAL(exportuppdrag)
+
+                        'Skaffa CYNORIX kundnr från licensdatabas...
+                        exportuppdrag.CYNORIXKundNr = oAvanceStatDAL.Hämta_CYNORIXKundnr_AvanceLic
+
+                        'Börja exportera...
+                        'Exportera kunder?
+                        If exportuppdrag.ExporteraKunder Then
+
+
+                            'Exportkund
+                            iAntalKunder = Exportera_Kunder(exportuppdrag, oAvanceStatDAL, inställning.Utbox)
+
+                        End If
+
+
+                        'Exportera försäljningshistorik?
+                        If exportuppdrag.ExporteraFörsäljningshistorik Then
+
+                            iAntalRader = Exportera_Försäljningshistorik(exportuppdrag, oAvanceStatDAL, inställning.Utbox)
+
+                        End If
+
+                        'Log in the NUI Log Server
+
+                        Try
+                            Dim oLogService = New LorviTia.BL.LogService.LogServiceClient()
+                            oLogService.Log("YOUR_LOG_SERVICE_KEY", exportuppdrag.CYNORIXKundNr, exportuppdrag.Klient, appVersion, LorviTia.BL.LogService.ServiceType.BIExport, iAntalKunder & " customers, " & iAntalRader & " transactions transferred.")
+                        Catch ex As Exception
+                            _logger.ErrorException("Exception in Exportera. Could not send export statistics to log service.", ex)
+                        End Try
+
+                        'Spara starttid som sistaExport...
+                        exportuppdrag.SenasteExport = oStartTid
+                    Catch ex As Exception
+                        _logger.ErrorException("Exception in Export_Normal.", ex)
+                    End Try
 
 
                 End If
@@ -118,22 +122,26 @@ Public Class StatistikExport
             Dim sAppPath As String = System.AppDomain.CurrentDomain.BaseDirectory
 
             For Each exportuppdrag As Exportuppdragdefinition In inställning.Exportuppdrag
+                Try
 
-                'Starttid
-                Dim oStartTid = DateTime.Now
+                    'Starttid
+                    Dim oStartTid = DateTime.Now
 
-                'Öppna Avance
-                Dim oAvanceStatDAL = Öppna_AvanceDAL(exportuppdrag)
+                    'Öppna Avance
+                    Dim oAvanceStatDAL = Öppna_AvanceDAL(exportuppdrag)
 
-                'Skaffa CYNORIX kundnr från licensdatabas...
-                exportuppdrag.CYNORIXKundNr = oAvanceStatDAL.Hämta_CYNORIXKundnr_AvanceLic
+                    'Skaffa CYNORIX kundnr från licensdatabas...
+                    exportuppdrag.CYNORIXKundNr = oAvanceStatDAL.Hämta_CYNORIXKundnr_AvanceLic
 
-                'Börja exportera...
-                'Exportera kunder?
+                    'Börja exportera...
+                    'Exportera kunder?
 
-                'Exportkund
-                Exportera_Kunder(exportuppdrag, oAvanceStatDAL, inställning.Utbox)
+                    'Exportkund
+                    Exportera_Kunder(exportuppdrag, oAvanceStatDAL, inställning.Utbox)
 
+                Catch ex As Exception
+                    _logger.ErrorException("Exception in Export_All_Customers.", ex)
+                End Try
 
             Next
 
@@ -230,6 +238,7 @@ Public Class StatistikExport
 
         Catch ex As Exception
             _logger.ErrorException("Exception in Exportera_Kunder.", ex)
+            Throw
         End Try
         Return iAntal
     End Function
@@ -286,7 +295,7 @@ Public Class StatistikExport
         Dim iDBVer As Integer = avanceStatDal.Hämta_Databasversion_Avance()
 
         If exportuppdrag.SenasteExport_IdNummer <= 0 And iDBVer >= 170 Then
-            exportuppdrag.SenasteExport_IdNummer = avanceStatDal.Hämta_FakHstHId_Datum_Avance86(avanceStatDal.Hämta_Uppdateringsdatum_Avance86())
+            exportuppdrag.SenasteExport_IdNummer = avanceStatDal.Hämta_FakHstHId_Datum_Avance86(avanceStatDal.Hämta_Uppdateringsdatum_Avance86()) - 1
             _logger.Trace("Övergång från 8.5 export till 8.6. Start id = " & exportuppdrag.SenasteExport_IdNummer)
         End If
     End Sub
@@ -604,12 +613,14 @@ Public Class StatistikExport
 
                 Catch ex As Exception
                     _logger.ErrorException("Exception in Skapa_Export_Försäljningshistork_Rader.", ex)
+                    Throw
                 End Try
 
             Next
 
         Catch ex As Exception
             _logger.ErrorException("Exception in Skapa_Export_Försäljningshistork_Rader.", ex)
+            Throw
         End Try
 
     End Sub
@@ -641,7 +652,7 @@ Public Class StatistikExport
                         cred.Password = inställning.FtpInställning.Lösenord
 
                         _logger.Debug("About to open connection to ftp server.")
-                        ftpsClient.Connect(ftpServer, cred, ESSLSupportMode.ClearText)
+                        ftpsClient.Connect(ftpServer, cred, If(inställning.FtpInställning.Ssl, ESSLSupportMode.ControlAndDataChannelsRequired, ESSLSupportMode.ClearText))
 
                         For Each sFil As String In oFiles
 

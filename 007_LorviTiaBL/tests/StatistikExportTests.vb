@@ -40,32 +40,34 @@ Public Class StatistikExportTests
         Process.Start(New ProcessStartInfo("sqlite3", """" & Path.Combine(dir, fil) & """ """ & sql & """") With {.UseShellExecute = False}).WaitForExit()
     End Sub
 
-    Private Sub SkrivInställningar(senasteexport As String, Optional minnr As Integer = 0, Optional maxnr As Integer = 0)
+    Private Sub SkrivInställningar(senasteexport As String, Optional minnr As Integer = 0, Optional maxnr As Integer = 0, Optional ssl As String = "Nej", Optional saknadDatabasFörst As Boolean = False)
+        Dim export = <export>
+                         <senasteexport><%= senasteexport %></senasteexport>
+                         <senasteexport_minnr><%= minnr %></senasteexport_minnr>
+                         <senasteexport_maxnr><%= maxnr %></senasteexport_maxnr>
+                         <senasteexport_idnr>0</senasteexport_idnr>
+                         <tidigastdatum>2025-01-01</tidigastdatum>
+                         <exporterakunder>Ja</exporterakunder>
+                         <exporteraförsäljningshistorik>Ja</exporteraförsäljningshistorik>
+                         <klient>1</klient>
+                         <avanceini></avanceini>
+                         <databasprefix></databasprefix>
+                         <databastyp>mdb</databastyp>
+                         <databastyplic>mdb</databastyplic>
+                         <datasökväg><%= dir %></datasökväg>
+                     </export>
+        ' A job whose databases can't be opened, before the working one.
+        Dim saknad = New XElement(export)
+        saknad.<datasökväg>.Value = Path.Combine(dir, "saknas")
         Dim x = <inställningar>
                     <utbox><%= utbox %></utbox>
                     <arkiv><%= arkiv %></arkiv>
                     <arkivlängd>30</arkivlängd>
                     <ftp>
                         <server>localhost</server><användare>user</användare><lösenord>pass</lösenord>
-                        <passiv>Ja</passiv><fjärrmapp></fjärrmapp><port>21</port><ssl>Nej</ssl>
+                        <passiv>Ja</passiv><fjärrmapp></fjärrmapp><port>21</port><ssl><%= ssl %></ssl>
                     </ftp>
-                    <exporter>
-                        <export>
-                            <senasteexport><%= senasteexport %></senasteexport>
-                            <senasteexport_minnr><%= minnr %></senasteexport_minnr>
-                            <senasteexport_maxnr><%= maxnr %></senasteexport_maxnr>
-                            <senasteexport_idnr>0</senasteexport_idnr>
-                            <tidigastdatum>2025-01-01</tidigastdatum>
-                            <exporterakunder>Ja</exporterakunder>
-                            <exporteraförsäljningshistorik>Ja</exporteraförsäljningshistorik>
-                            <klient>1</klient>
-                            <avanceini></avanceini>
-                            <databasprefix></databasprefix>
-                            <databastyp>mdb</databastyp>
-                            <databastyplic>mdb</databastyplic>
-                            <datasökväg><%= dir %></datasökväg>
-                        </export>
-                    </exporter>
+                    <exporter><%= If(saknadDatabasFörst, {saknad, export}, {export}) %></exporter>
                 </inställningar>
         x.Save(inställningsfil)
     End Sub
@@ -79,7 +81,7 @@ Public Class StatistikExportTests
     End Function
 
     Private Function Sparad() As XElement
-        Return XDocument.Load(inställningsfil).Root.<exporter>.<export>.Single()
+        Return XDocument.Load(inställningsfil).Root.<exporter>.<export>.Last()
     End Function
 
     Private Shared Function Mottaget() As String
@@ -103,11 +105,12 @@ Public Class StatistikExportTests
         Dim kunder = Uppladdad("kund")
         Assert.Equal({"kund", "4711", "1"}, {kunder.@typ, kunder.@fdtkundnr, kunder.@klient})
         Assert.Equal({"K1", "K2"}, kunder.<kunder>.<kund>.<kundnr>.Select(Function(k) k.Value))
-        ' First run on version 170: the start id is the first invoice from Logg's date (id 2), so id 3 only.
+        ' First run on version 170: from the first invoice of Logg's date (id 2) on.
         Dim försäljning = Uppladdad("försäljningshistorik")
         Assert.Equal("försäljningshistorik", försäljning.@typ)
-        Dim faktura = försäljning.<faktura>.Single()
-        Assert.Equal({"1003", "C", "11.5"}, {faktura.@fakturanr, faktura.@exportid, faktura.@valutakurs})
+        Assert.Equal({"1002", "1003"}, försäljning.<faktura>.Select(Function(f) f.@fakturanr))
+        Dim faktura = försäljning.<faktura>(1)
+        Assert.Equal({"C", "11.5"}, {faktura.@exportid, faktura.@valutakurs})
         Assert.Equal({"10", "5"}, faktura.<fakturarad>.<apris>.Select(Function(a) a.Value))
         ' Uploaded as .tmp, then renamed; archived; of the older archive files only the one past arkivlängd deleted.
         Dim filer = Namn(servrar.FtpMapp)
@@ -118,7 +121,7 @@ Public Class StatistikExportTests
         Assert.Empty(Directory.GetFiles(utbox))
         Assert.Equal(filer.Concat({"ny.xml"}).OrderBy(Function(f) f), Namn(arkiv))
         ' Counts to the log service; markers and time saved back.
-        Assert.Contains("customer 4711" & vbTab & "client 1" & vbTab & "version 9.9.9" & vbTab & "BIExport" & vbTab & "2 customers, 2 transactions transferred.", Mottaget())
+        Assert.Contains("customer 4711" & vbTab & "client 1" & vbTab & "version 9.9.9" & vbTab & "BIExport" & vbTab & "2 customers, 3 transactions transferred.", Mottaget())
         Dim export = Sparad()
         Assert.Equal({"3", "1003", "0"}, {export.<senasteexport_idnr>.Value, export.<senasteexport_maxnr>.Value, export.<senasteexport_minnr>.Value})
         Assert.InRange(CDate(export.<senasteexport>.Value), start, Now)
@@ -195,5 +198,39 @@ Public Class StatistikExportTests
         Assert.Equal(2, Directory.GetFiles(utbox, "4711_1_*.xml").Length)
         Assert.Empty(Directory.GetFiles(arkiv))
         Assert.Equal("3", Sparad().<senasteexport_idnr>.Value)
+    End Sub
+
+    <Fact>
+    Public Sub With_ssl_set_a_server_without_TLS_gets_nothing_and_the_files_stay_in_utbox()
+        SkrivInställningar("", ssl:="Ja")
+
+        Call New StatistikExport().Exportera("9.9.9")
+
+        Assert.Empty(Directory.GetFiles(servrar.FtpMapp))
+        Assert.Equal(2, Directory.GetFiles(utbox, "4711_1_*.xml").Length)
+    End Sub
+
+    <Fact>
+    Public Sub A_job_whose_databases_cannot_be_opened_keeps_its_time_and_the_next_job_is_exported()
+        SkrivInställningar("", saknadDatabasFörst:=True)
+
+        Call New StatistikExport().Exportera("9.9.9")
+
+        Dim sparade = XDocument.Load(inställningsfil).Root.<exporter>.<export>
+        Assert.Equal(#1/1/2000#, CDate(sparade(0).<senasteexport>.Value))
+        Assert.Equal("3", sparade(1).<senasteexport_idnr>.Value)
+        Assert.Equal(2, Namn(servrar.FtpMapp).Length)
+        Assert.DoesNotContain("0 customers", Mottaget())
+    End Sub
+
+    <Fact>
+    Public Sub A_sales_row_that_cannot_be_written_holds_the_sales_file_and_its_markers_back()
+        Sqlite("fakt001.mdb", "UPDATE FaktHstH SET Kurs = NULL WHERE Id = 3")
+        SkrivInställningar("")
+
+        Call New StatistikExport().Exportera("9.9.9")
+
+        Assert.Contains("_kund_", Namn(servrar.FtpMapp).Single())
+        Assert.Equal({"1", "0"}, {Sparad().<senasteexport_idnr>.Value, Sparad().<senasteexport_maxnr>.Value})
     End Sub
 End Class

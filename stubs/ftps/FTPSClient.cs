@@ -1,5 +1,6 @@
 // Stand-in for AlexPilotti.FTPS.Client, which is not served: the members the export calls,
-// handing on to FluentFTP. Connect takes no port, so the server's port 21 is used.
+// handing on to FluentFTP. Connect takes no port, so the server's port 21 is used. A mode other
+// than ClearText asks for explicit TLS (AUTH TLS) before the credentials and on the data channel.
 using System.Net;
 using FluentFTP;
 
@@ -7,7 +8,8 @@ namespace AlexPilotti.FTPS.Client
 {
     public enum ESSLSupportMode
     {
-        ClearText
+        ClearText,
+        ControlAndDataChannelsRequired
     }
 
     public class FTPSClient
@@ -17,7 +19,7 @@ namespace AlexPilotti.FTPS.Client
         public void Connect(string hostname, NetworkCredential credential, ESSLSupportMode sslSupportMode)
         {
             client = new FtpClient(hostname, 21, credential);
-            client.EncryptionMode = FtpEncryptionMode.None;
+            client.EncryptionMode = sslSupportMode == ESSLSupportMode.ClearText ? FtpEncryptionMode.None : FtpEncryptionMode.Explicit;
             client.Connect();
         }
 
