@@ -35,6 +35,7 @@ Public MustInherit Class CYNORIXBindingList(Of TKey, TValue)
     Public Overloads Sub Add(ByVal item As KeyValuePair(Of TKey, TValue))
         If AllowNew Then
             DataSource.Add(item.Key, item.Value)
+            ResetList()
         End If
     End Sub
 
@@ -42,6 +43,7 @@ Public MustInherit Class CYNORIXBindingList(Of TKey, TValue)
 Implements System.Collections.IDictionary.Add
         If AllowNew Then
             DataSource.Add(key, value)
+            ResetList()
         End If
     End Sub
 
@@ -57,6 +59,7 @@ Implements System.Collections.IDictionary.Add
 Implements System.Collections.IDictionary.Clear
         If AllowDelete Then
             DataSource.Clear()
+            ResetList()
         End If
     End Sub
 
@@ -141,7 +144,8 @@ Implements System.Collections.IDictionary.GetEnumerator
     ''' </summary>
     Public Overloads Function Remove(ByVal item As KeyValuePair(Of TKey, TValue)) As Boolean
         If AllowDelete Then
-            Return DataSource.Remove(item.Key)
+            Remove = DataSource.Remove(item.Key)
+            ResetList()
         Else
             Return False
         End If
@@ -151,6 +155,7 @@ Implements System.Collections.IDictionary.GetEnumerator
 Implements System.Collections.IDictionary.Remove
         If AllowDelete Then
             DataSource.Remove(key)
+            ResetList()
         End If
     End Sub
 
@@ -162,6 +167,14 @@ Implements System.Collections.IDictionary.Remove
     Public Function TryGetValue(ByVal key As Object, ByRef value As Object) As Boolean
         Return DataSource.TryGetValue(key, value)
     End Function
+
+    Private Sub ResetList()
+        ' The base holds a copy of the pairs taken when the dictionary was bound. Binding it anew
+        ' takes a fresh copy, so List, positions and bound controls follow the dictionary.
+        Dim dicCollection As Object = MyBase.DataSource
+        MyBase.DataSource = Nothing
+        MyBase.DataSource = dicCollection
+    End Sub
     #End Region 'Publika funktioner
     #End Region 'Funktioner
 
@@ -263,6 +276,7 @@ Implements System.Collections.IDictionary.Item
             ' is added by the dictionary indexer, and AllowNew is not consulted.
             If AllowEdit Then
                 DataSource(key) = value
+                ResetList()
             End If
         End Set
     End Property
@@ -276,7 +290,8 @@ Implements System.Collections.IDictionary.Item
         End Get
         Set(ByVal value As Object)
             If AllowEdit Then
-                List(index).Value = value
+                DataSource(List(index).Key) = value
+                ResetList()
             End If
         End Set
     End Property

@@ -258,7 +258,7 @@ Partial Public Class CYNORIXDataColumn
             If Me.ExtendedProperties.Contains(ExtendedPropertyEnum.SequenceName) Then
                 Return CStr(Me.ExtendedProperties.Item(ExtendedPropertyEnum.SequenceName))
             Else
-                Return CStr(False)
+                Return ""
             End If
         End Get
         Set(ByVal value As String)

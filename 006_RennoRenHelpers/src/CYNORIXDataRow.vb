@@ -229,7 +229,7 @@ Public Class CYNORIXDataRow
       ' DBNull if the column allows nulls, otherwise the column default. The current value of a
       ' null column is DBNull, not String, so an empty string written there also becomes DBNull.
       If (value Is Nothing) OrElse ((Not (MyBase.Item(iColumnIndex).GetType().FullName =
-                                GetType(String).FullName)) AndAlso (String.IsNullOrEmpty(CStr(value)))) Then
+                                GetType(String).FullName)) AndAlso (TypeOf value Is String) AndAlso (String.IsNullOrEmpty(CStr(value)))) Then
         If Me.Table.Columns(iColumnIndex).AllowDBNull Then
           MyBase.Item(iColumnIndex) = DBNull.Value
         Else
@@ -260,7 +260,7 @@ Public Class CYNORIXDataRow
       ' Same null and empty-string rule as the index overload, but the write below is skipped
       ' when the result equals what is stored.
       If (value Is Nothing) OrElse ((Not (MyBase.Item(sColumnName).GetType().FullName =
-                                GetType(String).FullName)) AndAlso (String.IsNullOrEmpty(CStr(value)))) Then
+                                GetType(String).FullName)) AndAlso (TypeOf value Is String) AndAlso (String.IsNullOrEmpty(CStr(value)))) Then
         If Me.Table.Columns(sColumnName).AllowDBNull Then
           value = DBNull.Value
         Else

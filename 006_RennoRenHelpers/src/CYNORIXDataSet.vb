@@ -184,10 +184,11 @@ Public Class CYNORIXDataSet
             ' With no resolver, external references in the schema text are not fetched.
             schemaReader.XmlResolver = Nothing
             ds.ReadXmlSchema(schemaReader)
-            ' Only the table named TableName is taken over directly. The Merge below adds any
+            ' Only the table named TableName is taken over directly, as a copy of its schema
+            ' because the table itself belongs to ds. The Merge below adds its rows and any
             ' remaining tables and columns.
             If ds.Tables(Me.TableName) IsNot Nothing Then
-                Me.Tables.Add(ds.Tables(Me.TableName))
+                Me.Tables.Add(ds.Tables(Me.TableName).Clone())
             End If
             Me.DataSetName = ds.DataSetName
             Me.Prefix = ds.Prefix
@@ -269,7 +270,7 @@ Public Class CYNORIXDataSet
         Try
             If (dtTable IsNot Nothing) AndAlso (dtTable.Rows IsNot Nothing) AndAlso (dtTable.Rows.Count > 0) Then
                 ' Loopa alla rader i tabellen
-                For Each drDataRow As CYNORIXDataRow In dtTable.Rows
+                For Each drDataRow As CYNORIXDataRow In dtTable.Rows.OfType(Of CYNORIXDataRow)()
                     drDataRow.CalcValues()
                 Next
             End If
@@ -287,13 +288,13 @@ Public Class CYNORIXDataSet
     ''' <param name="bCalcValueColumns">Beräkna värden?</param>
     Protected Friend Sub CalcValues(dtTable As DataTable, bCalcValueColumns As Boolean)
 
-        ' Errors are already logged in the inner call and are swallowed here, so callers never see
-        ' a failed calculation.
+        ' Errors are already logged in the inner call and are passed on to the caller.
         Try
             If bCalcValueColumns Then
                 Me.CalcValues(dtTable)
             End If
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
@@ -372,6 +373,7 @@ Public Class CYNORIXDataSet
                 End If
             End If
         Catch ex As Exception
+            Throw
         Finally
             ' Runs a full collection even when nothing was cleared. The all-tables overload
             ' therefore collects once per table.
@@ -511,7 +513,7 @@ Public Class CYNORIXDataSet
                 ' does not already define.
                 MyBase.ReadXml(New StringReader(xmlDoc.OuterXml), XmlReadMode.InferTypedSchema)
                 ' Recalculates derived values in every table, not only the tables the XML touched.
-                ' A row that is not an CYNORIXDataRow makes this throw.
+                ' Rows that are not CYNORIXDataRow rows, such as those of inferred tables, are skipped.
                 Me.CalcValues()
             End If
         Catch ex As Exception
@@ -573,7 +575,7 @@ Public Class CYNORIXDataSet
             ds.ReadXml(reader)
 
             If ds.Tables(Me.TableName) IsNot Nothing Then
-                Me.Tables.Add(ds.Tables(Me.TableName))
+                Me.Tables.Add(ds.Tables(Me.TableName).Clone())
             End If
 
             Me.DataSetName = ds.DataSetName

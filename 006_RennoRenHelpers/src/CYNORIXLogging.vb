@@ -407,10 +407,10 @@ Public Class CYNORIXLogging
             End Try
             ' Files are appended in windows-1252, and the writer is closed after each entry so the
             ' file is not held open between writes.
-            Dim oWr As New StreamWriter(sFileName & sFileExt, True, Text.Encoding.GetEncoding("windows-1252"))
-            oWr.Write(sInfoText)
-            oWr.WriteLine(sStackTrace)
-            oWr.Close()
+            Using oWr As New StreamWriter(sFileName & sFileExt, True, Text.Encoding.GetEncoding("windows-1252"))
+                oWr.Write(sInfoText)
+                oWr.WriteLine(sStackTrace)
+            End Using
         Catch ex As Exception
 
         End Try

@@ -64,6 +64,20 @@ Public Class BindingListTests
     End Sub
 
     <Fact>
+    Public Sub Positions_FollowAddsRemovalsAndEdits()
+        Dim data As Dictionary(Of Integer, String) = CYNORIXBindingList.CreateNumberedList(1, 3, "Rad ")
+        Dim list As New RowList(data) With {.AllowNew = True, .AllowEdit = True, .AllowDelete = True}
+
+        list.Add(New KeyValuePair(Of Integer, String)(4, "Rad 4"))
+        Assert.Equal(4, list.KeyOf(3))
+        list.RemoveAt(0)
+        Assert.Equal(2, list.KeyOf(0))
+        list(0) = "Ändrad"
+        Assert.Equal("Ändrad", data(2))
+        Assert.Equal("Ändrad", list(0))
+    End Sub
+
+    <Fact>
     Public Sub Lookups_ByPair_ByValue_AndByPosition()
         Dim list As New RowList(CYNORIXBindingList.CreateNumberedList(5, 7, "Rad "))
 

@@ -1,5 +1,8 @@
 Imports System.Data
+Imports System.IO
+Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Xml
+Imports System.Xml.Serialization
 Imports RennoRen.Helpers
 Imports Xunit
 
@@ -86,6 +89,37 @@ Namespace TypedData
             ds.ReadXmlNode(doc.DocumentElement.SelectSingleNode("InvoiceDataSet"))
             Assert.Equal(2, ds.Invoices.Count)
             Assert.Equal(2, ds.Lines.Count)
+        End Sub
+
+        <Fact>
+        Public Sub ReadXmlTakesElementsOutsideTheSchemaAsANewTable()
+            Dim ds As New InvoiceDataSet()
+            Dim doc As New XmlDocument()
+            doc.LoadXml("<InvoiceDataSet><Invoices><InvoiceId>10</InvoiceId></Invoices><Notes><Text>Ring</Text></Notes></InvoiceDataSet>")
+            ds.ReadXml(doc)
+            Assert.Equal("Okänd", ds.Invoices.FindRow({10})("Customer"))
+            Assert.Equal("Ring", ds.Tables("Notes").Rows(0)("Text"))
+        End Sub
+
+        <Fact>
+        Public Sub SerializedSetIsReadBackWithItsRows()
+            Dim ds As New InvoiceDataSet()
+            ds.Invoices.AddNewRow()("Customer") = "Kalle"
+            ' Binary serialization goes through the deserializing constructor.
+            Dim stream As New MemoryStream()
+            Dim formatter As New BinaryFormatter()
+            formatter.Serialize(stream, ds)
+            stream.Position = 0
+            Dim binary As DataSet = CType(formatter.Deserialize(stream), DataSet)
+            ' XML serialization goes through ReadXmlSerializable.
+            Dim serializer As New XmlSerializer(GetType(InvoiceDataSet))
+            Dim text As New StringWriter()
+            serializer.Serialize(text, ds)
+            Dim xml As DataSet = CType(serializer.Deserialize(New StringReader(text.ToString())), DataSet)
+            For Each back As DataSet In {binary, xml}
+                Assert.Equal("Kalle", back.Tables("Invoices").Rows(0)("Customer"))
+                Assert.NotNull(back.Relations("FK_Lines_Invoices"))
+            Next
         End Sub
 
     End Class

@@ -114,13 +114,26 @@ Namespace TypedData
 
     End Class
 
+    <Serializable>
     Public Class InvoiceDataSet
         Inherits CYNORIXDataSet
 
         Public Sub New()
             MyBase.New()
-            TableName = "Invoices"
         End Sub
+
+        Protected Sub New(info As Runtime.Serialization.SerializationInfo, context As Runtime.Serialization.StreamingContext)
+            MyBase.New(info, context)
+        End Sub
+
+        ' Fixed rather than set in New, so the deserializing constructor of the base finds it too.
+        Public Overrides Property TableName As String
+            Get
+                Return "Invoices"
+            End Get
+            Set(value As String)
+            End Set
+        End Property
 
         Public ReadOnly Property Invoices As InvoiceDataTable
             Get

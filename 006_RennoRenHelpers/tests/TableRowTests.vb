@@ -106,6 +106,19 @@ Namespace TypedData
         End Sub
 
         <Fact>
+        Public Sub GuidAndBytesAreWrittenIntoNullFields()
+            Dim table As New OrderDataTable()
+            table.Columns.Add("Ref", GetType(Guid))
+            table.Columns.Add("Data", GetType(Byte()))
+            Dim row = table.AddNewRow()
+            Dim ref As Guid = Guid.NewGuid()
+            row("Ref") = ref
+            row(table.Columns("Data").Ordinal) = New Byte() {1, 2}
+            Assert.Equal(ref, row("Ref"))
+            Assert.Equal(New Byte() {1, 2}, row("Data"))
+        End Sub
+
+        <Fact>
         Public Sub CopyFromRowSkipsKeyAndNullsUnlessAsked()
             Dim table As New OrderDataTable()
             Dim source = table.AddNewRow()
