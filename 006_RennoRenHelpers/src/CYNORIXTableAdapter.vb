@@ -48,7 +48,7 @@ Public MustInherit Class CYNORIXTableAdapter
         {GetType(Double), OleDb.OleDbType.[Double]}, _
         {GetType(Int32), OleDb.OleDbType.[Integer]}, _
         {GetType(Int64), OleDb.OleDbType.BigInt}, _
-        {GetType(Object), OleDb.OleDbType.IDispatch}, _
+        {GetType(Object), OleDb.OleDbType.Variant}, _
         {GetType(SByte), OleDb.OleDbType.TinyInt}, _
         {GetType(Int16), OleDb.OleDbType.SmallInt}, _
         {GetType(Single), OleDb.OleDbType.[Single]}, _
@@ -406,8 +406,8 @@ Public MustInherit Class CYNORIXTableAdapter
         Try
             ' Derives the table type by name, so
             ' "App.OrdersDataSetTableAdapters.OrdersTableAdapter" gives "App.OrdersDataTable". An
-            ' untyped empty table is used when creation throws.
-            dtRetVal = CType(Reflection.Assembly.GetAssembly(Me.GetType).CreateInstance(Me.GetType.FullName.Replace("DataSetTableAdapters." & Me.GetType.Name, "DataTable"), True), DataTable)
+            ' untyped empty table is used when creation throws or finds no such type.
+            dtRetVal = If(CType(Reflection.Assembly.GetAssembly(Me.GetType).CreateInstance(Me.GetType.FullName.Replace("DataSetTableAdapters." & Me.GetType.Name, "DataTable"), True), DataTable), New DataTable())
         Catch ex As Exception
             dtRetVal = New DataTable()
         End Try
@@ -883,11 +883,11 @@ Public MustInherit Class CYNORIXTableAdapter
                     ' including through AutoEnablePaging, does not change commands that already
                     ' exist.
                     If EnablePaging Then
-                        ' The window includes both ends and ROW_NUMBER starts at 1, so a start of
-                        ' 0 with 100 rows gives BETWEEN 0 AND 100, which is rows 1 to 100. ABS
-                        ' keeps the window running forward when GetPrevDataPage has stored a
-                        ' negative page size.
-                        sSpecialWhere = "RowIndexNumber BETWEEN " & PAR_START_ROW_INDEX & " AND (" & PAR_START_ROW_INDEX & " + ABS(" & PAR_MAX_PAGING_ROWS & "))"
+                        ' The window starts after the start index and ROW_NUMBER starts at 1, so
+                        ' a start of 0 with 100 rows gives rows 1 to 100 and the next start, 100,
+                        ' gives rows 101 to 200. ABS keeps the window running forward when
+                        ' GetPrevDataPage has stored a negative page size.
+                        sSpecialWhere = "RowIndexNumber BETWEEN (" & PAR_START_ROW_INDEX & " + 1) AND (" & PAR_START_ROW_INDEX & " + ABS(" & PAR_MAX_PAGING_ROWS & "))"
                         sFieldList = "SELECT * FROM (" & sFieldList & ") AS Temptable WHERE " & sSpecialWhere
                     End If
                 End If
@@ -1066,6 +1066,7 @@ Public MustInherit Class CYNORIXTableAdapter
                     End If
                     sSubSelect = Nothing
                     sParentWhere = Nothing
+                    sExtraWhere = Nothing
                     If datarelation.ChildColumns IsNot Nothing AndAlso datarelation.ParentColumns IsNot Nothing AndAlso datarelation.ChildColumns.Count <= datarelation.ParentColumns.Count Then
                         For iParent = 0 To datarelation.ChildColumns.Count - 1
                             sSubSelect += IIf(String.IsNullOrEmpty(sSubSelect), "", ", ") + sParentAlia + "." + datarelation.ParentColumns(iParent).ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName)
@@ -1088,7 +1089,7 @@ Public MustInherit Class CYNORIXTableAdapter
                         sPagingWhere += IIf(String.IsNullOrEmpty(sPagingWhere), "", " AND ") + " EXISTS (SELECT " + sSubSelect + " FROM (" + _
                             "SELECT " + sSubSelect + ", ROW_NUMBER() OVER (ORDER BY " + sSubSelect + ") AS RowIndexNumber" + _
                             " FROM " + sFirstFrom + " RIGHT OUTER JOIN [" + datarelation.ParentTable.TableName + "] AS " + sParentAlia + IIf(String.IsNullOrEmpty(sParentWhere), "", " ON ") + sParentWhere + IIf(String.IsNullOrEmpty(sLatestWhere), "", " WHERE ") + sLatestWhere + _
-                            ") AS " + sParentAlia + " WHERE (" + "RowIndexNumber" + " BETWEEN " + PAR_START_ROW_INDEX + " AND (" + PAR_START_ROW_INDEX + " + ABS(" + PAR_MAX_PAGING_ROWS + ")))" + " AND " + sParentWhere + ")"
+                            ") AS " + sParentAlia + " WHERE (" + "RowIndexNumber" + " BETWEEN (" + PAR_START_ROW_INDEX + " + 1) AND (" + PAR_START_ROW_INDEX + " + ABS(" + PAR_MAX_PAGING_ROWS + ")))" + " AND " + sParentWhere + ")"
                     Else
                         ' Otherwise the parent is inner joined with its own changed-since
                         ' condition in ON. A child row is then returned only when its parent row
@@ -1158,9 +1159,10 @@ Public MustInherit Class CYNORIXTableAdapter
         Dim dbCommand As Common.DbCommand = AddCommand(sCommandText, colParameters)
         If dbCommand IsNot Nothing Then
             If bLatestDateAsParameter Then
-                ' The date parameter is typed as a string and holds the SqlDateTimeString text.
-                dbCommand.Parameters.Add(NewParameter(PAR_LATEST_DATE, GetType(String)))
-                dbCommand.Parameters(PAR_LATEST_DATE).Value = SqlDateTimeString(dtLatestDate)
+                ' The date parameter is typed as a date and holds the date itself, without the
+                ' quotes or hashes of a SqlDateTimeString literal.
+                dbCommand.Parameters.Add(NewParameter(PAR_LATEST_DATE, GetType(DateTime)))
+                dbCommand.Parameters(PAR_LATEST_DATE).Value = dtLatestDate
             End If
         End If
         Return dbCommand
@@ -1618,8 +1620,11 @@ Public MustInherit Class CYNORIXTableAdapter
         Dim iRetVal As Integer = 0
         Try
             OpenConnection(dbCommand)
-            iRetVal = dbCommand.ExecuteNonQuery()
-            dbCommand.Connection.Close()
+            Try
+                iRetVal = dbCommand.ExecuteNonQuery()
+            Finally
+                dbCommand.Connection.Close()
+            End Try
         Catch ex As Exception
             _logger.ErrorException("Fel vid exekvering av uttryck i databasen. " & DebugCommandString(dbCommand), ex)
             Throw ex
@@ -1635,8 +1640,11 @@ Public MustInherit Class CYNORIXTableAdapter
         Dim oRetVal As Object = Nothing
         Try
             OpenConnection(dbCommand)
-            oRetVal = dbCommand.ExecuteScalar()
-            dbCommand.Connection.Close()
+            Try
+                oRetVal = dbCommand.ExecuteScalar()
+            Finally
+                dbCommand.Connection.Close()
+            End Try
         Catch ex As Exception
             _logger.ErrorException("Fel vid hämtning av enstaka värde från databasen. " & DebugCommandString(dbCommand), ex)
             Throw ex
@@ -1651,7 +1659,8 @@ Public MustInherit Class CYNORIXTableAdapter
 
     Public Overridable Function ExecuteCount(Optional dbCommand As Common.DbCommand = Nothing) As Long
         If dbCommand Is Nothing Then dbCommand = DefaultCommand
-        ' The command's own text is put back after counting, so the default select still selects.
+        ' The command's own text is put back after counting, even a failed one, so the default
+        ' select still selects.
         Dim sCommandText As String = dbCommand.CommandText
         If String.IsNullOrEmpty(dbCommand.CommandText) Then
             ' Empty text is replaced by the table name before wrapping.
@@ -1659,10 +1668,13 @@ Public MustInherit Class CYNORIXTableAdapter
         End If
         ' Text containing "COUNT(" anywhere is run unchanged; anything else is wrapped.
         If Not dbCommand.CommandText.ToUpper.Contains("COUNT(") Then
-            dbCommand.CommandText = "SELECT COUNT(*) FROM (" & dbCommand.CommandText & ")"
+            dbCommand.CommandText = "SELECT COUNT(*) FROM (" & dbCommand.CommandText & ") AS CountTable"
         End If
-        ExecuteCount = CType(ExecuteScalar(dbCommand, 0), Long)
-        dbCommand.CommandText = sCommandText
+        Try
+            ExecuteCount = CType(ExecuteScalar(dbCommand, 0), Long)
+        Finally
+            dbCommand.CommandText = sCommandText
+        End Try
     End Function
 
     Public Overridable Function ExecuteCount(ByVal sCommandText As String, Optional colParameters As Common.DbParameterCollection = Nothing) As Long

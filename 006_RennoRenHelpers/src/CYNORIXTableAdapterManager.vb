@@ -129,7 +129,8 @@ Public Class CYNORIXTableAdapterManager
                 updatedRows = GetRealUpdatedRows(updatedRows, allAddedRows)
 
                 If updatedRows IsNot Nothing AndAlso updatedRows.Length > 0 Then
-                    result += taTableAdapter.AdapterUpdate(updatedRows)
+                    ' CYNORIXDataRow rows go to the overload that stamps their dates, as in Update.
+                    result += If(updatedRows.All(Function(r) TypeOf r Is CYNORIXDataRow), taTableAdapter.AdapterUpdate(updatedRows.Cast(Of CYNORIXDataRow).ToArray()), taTableAdapter.AdapterUpdate(updatedRows))
                     ' Updated rows are gathered here so they are accepted only after Commit.
                     allChangedRows.AddRange(updatedRows)
                 End If
@@ -158,7 +159,8 @@ Public Class CYNORIXTableAdapterManager
             If taTableAdapter IsNot Nothing Then
                 addedRows = table.[Select](Nothing, Nothing, DataViewRowState.Added)
                 If addedRows IsNot Nothing AndAlso addedRows.Length > 0 Then
-                    result += taTableAdapter.AdapterUpdate(addedRows)
+                    ' CYNORIXDataRow rows go to the overload that stamps their dates, as in Update.
+                    result += If(addedRows.All(Function(r) TypeOf r Is CYNORIXDataRow), taTableAdapter.AdapterUpdate(addedRows.Cast(Of CYNORIXDataRow).ToArray()), taTableAdapter.AdapterUpdate(addedRows))
                     allAddedRows.AddRange(addedRows)
                 End If
             End If
@@ -432,10 +434,11 @@ Public Class CYNORIXTableAdapterManager
                 workConnection.Close()
             End If
             ' Each adapter gets back its cached connection and loses the shared transaction,
-            ' whether saving worked or failed.
+            ' whether saving worked or failed. An adapter the prepare loop never reached has
+            ' nothing to give back.
             For Each table As DataTable In dataSet.Tables
                 Dim taTableAdapter As CYNORIXTableAdapter = dataSet(table)
-                If Not taTableAdapter Is Nothing Then
+                If Not taTableAdapter Is Nothing AndAlso cachedConnections.ContainsKey(taTableAdapter) Then
                     If taTableAdapter.ConnectionIsSql() Then
                         taTableAdapter.Connection = CType(cachedConnections(taTableAdapter), System.Data.SqlClient.SqlConnection)
                     Else

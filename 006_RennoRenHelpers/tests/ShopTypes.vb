@@ -98,6 +98,11 @@ Namespace CustomerDataSetTableAdapters
             Return AddCommand("SELECT [Id], [Name] FROM [Customer] WHERE [Id] > @StartRowIndex AND [Id] <= @StartRowIndex + ABS(@MaxPagingRows) ORDER BY [Id]", pagingParameters)
         End Function
 
+        ''' <summary>A caller's export select, the date handed over as a parameter.</summary>
+        Public Function AddExportCommandSince(since As DateTime) As Common.DbCommand
+            Return AddExportCommand(since, CreateExportCommand(since, bLatestDateAsParameter:=True), Nothing, True)
+        End Function
+
         Public Function NewPagingParameters() As Common.DbParameterCollection
             Dim cmd As Common.DbCommand = CreateCommand("")
             cmd.Parameters.Add(NewParameter(PAR_START_ROW_INDEX, GetType(Long)))
@@ -112,6 +117,15 @@ End Namespace
 Namespace InvoiceDataSetTableAdapters
 
     Public Class InvoiceTableAdapter
+        Inherits CYNORIXTableAdapter
+    End Class
+
+End Namespace
+
+Namespace NoteDataSetTableAdapters
+
+    ''' <summary>An adapter for ad hoc SQL, with no typed table of its name.</summary>
+    Public Class NoteTableAdapter
         Inherits CYNORIXTableAdapter
     End Class
 

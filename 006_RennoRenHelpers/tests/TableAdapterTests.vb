@@ -153,6 +153,7 @@ Public Class TableAdapterTests
         Shop.NewDatabase()
         Dim ds As New CustomerDataSet
         Dim ta As CYNORIXTableAdapter = ds.TableAdapter(ds.Customer)
+        Dim before As DateTime = DateTime.Now.AddSeconds(-1)
         ta.FillAll(ds)
         ds.Customer.FindRow({1})("Name") = "Alfa Nord AB"
         Dim invoice As DataRow = ds.Invoice.NewRow()
@@ -163,6 +164,9 @@ Public Class TableAdapterTests
         Assert.False(ds.HasChanges())
         Assert.Equal("Alfa Nord AB", ta.ExecuteScalar("SELECT [Name] FROM [Customer] WHERE [Id] = 1"))
         Assert.Equal(12L, ta.ExecuteScalar("SELECT MAX([InvoiceId]) FROM [Invoice] WHERE [InvoiceId] <> 10"))
+        ' Saved rows get their dates, so a later export finds them.
+        Assert.True(CDate(ta.ExecuteScalar("SELECT [RevisionDate] FROM [Customer] WHERE [Id] = 1")) >= before)
+        Assert.True(CDate(ta.ExecuteScalar("SELECT [CreatedDate] FROM [Invoice] WHERE [InvoiceId] = 12")) >= before)
 
         ' An invoice the database refuses (its key is taken) takes the customer change back with it.
         Dim fresh As New CustomerDataSet
@@ -191,6 +195,11 @@ Public Class TableAdapterTests
         ds = ta.GetAllExportData(since)
         Assert.Equal({2, 3}, Ids(ds.Tables("Customer")))
         Assert.Equal({11}, ds.Tables("Invoice").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("InvoiceId"))).ToArray())
+
+        ' The same select with the date as a parameter.
+        Dim customers As New CustomerDataTable
+        ta.Fill(customers, ta.AddExportCommandSince(New DateTime(2025, 1, 1)))
+        Assert.Equal({2, 3}, Ids(customers))
     End Sub
 
     <Fact>
@@ -206,6 +215,11 @@ Public Class TableAdapterTests
         ' The default select still fills the table after it was counted.
         Assert.Equal(3UL, ta.Fill(New CustomerDataTable))
         Assert.ThrowsAny(Of Common.DbException)(Function() ta.ExecuteScalar("SELECT [Nope] FROM [Customer]"))
+        ' A failed query or statement closes its connection, so the next call opens it again.
+        Assert.ThrowsAny(Of Common.DbException)(Function() ta.ExecuteNonQuery("INSERT INTO [Customer] ([Id]) VALUES (1)"))
+        Assert.Equal(3L, ta.ExecuteCount())
+        ' An adapter with no typed table of its name still runs ad hoc SQL.
+        Assert.Equal(3, New NoteDataSetTableAdapters.NoteTableAdapter().ExecuteCommand("SELECT [Id] FROM [Customer]").Rows.Count)
     End Sub
 
 End Class
