@@ -441,11 +441,12 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
 
             eArgs.Handled = True
 
-            If Not IsNothing(workThread) Then
+            If workThread Is Threading.Thread.CurrentThread Then
 
-                ' Thread.Sleep(-1) blocks whichever thread called this method, with no timeout,
-                ' until Thread.Interrupt is called on that thread. The interrupt then raises
-                ' ThreadInterruptedException here, which the Catch below logs and rethrows.
+                ' Only the worker thread itself sleeps here; another caller only records the state.
+                ' Thread.Sleep(-1) blocks with no timeout until RunResume calls Thread.Interrupt on
+                ' the worker. The interrupt then raises ThreadInterruptedException here, which the
+                ' Catch below logs and rethrows.
                 Threading.Thread.Sleep(-1)      'The most effective way to suspend working thread
 
             End If
@@ -518,14 +519,15 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
 
             If Not IsNothing(workThread) Then
                 ' This waits at most 100 ms for the worker to end by itself, then forces it with
-                ' Abort, which raises ThreadAbortException inside the worker. Join on a thread
-                ' that was never started throws ThreadStateException.
+                ' Abort, which raises ThreadAbortException inside the worker, and waits for it to
+                ' end. Join on a thread that was never started throws ThreadStateException.
                 If Not workThread.Join(100) Then
                     workThread.Abort()
+                    workThread.Join()
                 End If
             End If
 
-            ' The state becomes Stopped only after the join or abort returns. Any exception before
+            ' The state becomes Stopped only after the worker has ended. Any exception before
             ' this line leaves the recorded state unchanged.
             MyBase.DoSetState(eState, eArgs)
 
@@ -596,6 +598,10 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
 
                 Select Case eArgs.Action
 
+                    'StateAction "2 - Pausa"
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.SuspendPause
+                        DoSuspendPause(QueueStateChangedEventArgs.FiniteStateEnum.Suspended, eArgs)
+
                     'StateAction "3 - Kör nu"
                     Case QueueStateChangedEventArgs.FiniteStateActionEnum.RunResume
                         DoRunResume(QueueStateChangedEventArgs.FiniteStateEnum.Running, eArgs)
@@ -611,9 +617,9 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
 
                 Select Case eArgs.Action
 
-                    'StateAction "1 - Klar att köra"
-                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.StartWait
-                        DoSuspendPause(QueueStateChangedEventArgs.FiniteStateEnum.Running, eArgs)
+                    'StateAction "3 - Kör nu"
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.RunResume
+                        DoRunResume(QueueStateChangedEventArgs.FiniteStateEnum.Running, eArgs)
 
                     'StateAction "4 - Stoppa"
                     Case QueueStateChangedEventArgs.FiniteStateActionEnum.StopAbort

@@ -12,6 +12,7 @@ Public Class CYNORIXSequenceCounter
     ''' </summary>
     Protected Shared taAdapter As CYNORIXSequenceCounterTableAdapter = Nothing
     Protected Shared dtTable As CYNORIXSequenceCounterDataTable = Nothing
+    Private Shared ReadOnly oSyncLock As New Object
     ''' <summary>
     ''' Get reference to sequence counter table adapter.
     ''' </summary>
@@ -180,71 +181,77 @@ Public Class CYNORIXSequenceCounter
         ' the shared adapter that FillAndFindBySequenceName reads.
         Dim drRow As CYNORIXSequenceCounterDataRow = Nothing
 
-        Try
-
-            '************************
-            '* Sätt anslutningssträngen innan vi börjar.
-            '************************
-            ConnectionString = taCallingAdapter.ConnectionString
-
-            '************************
-            '* Sök upp sekvensraden.
-            '************************
-            drRow = FillAndFindBySequenceName(dcSequence)
-
-            ' With bGetMax the stored counter is replaced by the column's current maximum
-            ' before advancing, so the next value is computed from the highest value actually
-            ' saved.
-            If bGetMax Then
-                drRow.CounterValue = GetMaxSequenceCounter(taCallingAdapter, dcSequence)
-            End If
-
-            drRow.NextSequence(iNumberOfRows, iStepValue)
+        ' One draw at a time in this process: every draw refills and changes the shared table
+        ' through the shared adapter.
+        SyncLock oSyncLock
 
             Try
+
                 '************************
-                '* Tillåt att ett helt nytt värde hämtas till nästa post.
+                '* Sätt anslutningssträngen innan vi börjar.
                 '************************
-                Adapter.AdapterUpdate(drRow)
-                ' Marks the saved row unchanged, so the shared table does not send it again on
-                ' a later update.
-                drRow.AcceptChanges()
-            Catch exRepetition As Exception
+                ConnectionString = taCallingAdapter.ConnectionString
+
                 '************************
-                '* Om det uppstår konflikter. Sök fram nya värden och generera nytt nästa värde.
+                '* Sök upp sekvensraden.
                 '************************
                 drRow = FillAndFindBySequenceName(dcSequence)
-                ' Any exception from the first save is treated as a conflict. The row is
-                ' reloaded from the database and advanced again from the fresh value.
+
+                ' With bGetMax the stored counter is replaced by the column's current maximum
+                ' before advancing, so the next value is computed from the highest value actually
+                ' saved.
+                If bGetMax Then
+                    drRow.CounterValue = GetMaxSequenceCounter(taCallingAdapter, dcSequence)
+                End If
+
                 drRow.NextSequence(iNumberOfRows, iStepValue)
 
                 Try
-                    Adapter.AdapterUpdate(drRow)
-                    drRow.AcceptChanges()
-                Catch exMaxRepetition As Exception
                     '************************
-                    '* Tillåt emellanåt att det hämtas ett värde direkt från tabellen i brist på annan metodik.
+                    '* Tillåt att ett helt nytt värde hämtas till nästa post.
+                    '************************
+                    Adapter.AdapterUpdate(drRow)
+                    ' Marks the saved row unchanged, so the shared table does not send it again on
+                    ' a later update.
+                    drRow.AcceptChanges()
+                Catch exRepetition As Exception
+                    '************************
+                    '* Om det uppstår konflikter. Sök fram nya värden och generera nytt nästa värde.
                     '************************
                     drRow = FillAndFindBySequenceName(dcSequence)
-                    ' After a second failure, the counter is rebuilt from the column's maximum
-                    ' in the data table before the last attempt. A third failure is not caught
-                    ' here; it reaches the outer handler, which logs and rethrows.
-                    drRow.CounterValue = GetMaxSequenceCounter(taCallingAdapter, dcSequence)
-
+                    ' Any exception from the first save is treated as a conflict. The row is
+                    ' reloaded from the database and advanced again from the fresh value.
                     drRow.NextSequence(iNumberOfRows, iStepValue)
 
-                    Adapter.AdapterUpdate(drRow)
-                    drRow.AcceptChanges()
+                    Try
+                        Adapter.AdapterUpdate(drRow)
+                        drRow.AcceptChanges()
+                    Catch exMaxRepetition As Exception
+                        '************************
+                        '* Tillåt emellanåt att det hämtas ett värde direkt från tabellen i brist på annan metodik.
+                        '************************
+                        drRow = FillAndFindBySequenceName(dcSequence)
+                        ' After a second failure, the counter is rebuilt from the column's maximum
+                        ' in the data table before the last attempt. A third failure is not caught
+                        ' here; it reaches the outer handler, which logs and rethrows.
+                        drRow.CounterValue = GetMaxSequenceCounter(taCallingAdapter, dcSequence)
 
+                        drRow.NextSequence(iNumberOfRows, iStepValue)
+
+                        Adapter.AdapterUpdate(drRow)
+                        drRow.AcceptChanges()
+
+                    End Try
                 End Try
+
+            Catch ex As Exception
+                NLog.LogManager.GetCurrentClassLogger().ErrorException("Fel vid beräkna nästa värde på sekvensräknaren. ", ex)
+                Throw ex
             End Try
 
-        Catch ex As Exception
-            NLog.LogManager.GetCurrentClassLogger().ErrorException("Fel vid beräkna nästa värde på sekvensräknaren. ", ex)
-            Throw ex
-        End Try
+            Return drRow.CounterValue - (iNumberOfRows - 1) * iStepValue
 
-        Return drRow.CounterValue - (iNumberOfRows - 1) * iStepValue
+        End SyncLock
 
     End Function
 

@@ -2,8 +2,8 @@ Imports NLog
 Imports System.Threading
 
 ''' <summary>
-''' Runs one background queue on its own thread. drRow must be assigned before StartWait or DoWork,
-''' because both dereference it immediately.
+''' Runs one background queue on its own thread. drRow must be assigned before StartWait, Suspend
+''' or DoWork, because they dereference it immediately.
 ''' </summary>
 Public Class Worker
     #Region "Datadeklarationer"
@@ -56,7 +56,7 @@ Public Class Worker
     End Sub
 
     Public Sub Suspend()
-        Thread.Sleep(Timeout.Infinite)
+        drRow.SuspendPause()
     End Sub
 
     ''' <summary>

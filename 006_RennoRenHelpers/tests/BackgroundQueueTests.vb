@@ -46,6 +46,18 @@ Public Class BackgroundQueueTests
     End Sub
 
     <Fact>
+    Public Sub RunningQueueIsSuspendedAndResumed()
+        Dim row = NewQueueRow(New CYNORIXBackgroundQueueDataTable(), "Export")
+        row.StartWait()
+        row.RunResume()
+
+        Assert.True(row.SuspendPause())
+        Assert.Equal(QueueState.Suspended, row.QueueStateCode)
+        Assert.True(row.RunResume())
+        Assert.Equal(QueueState.Running, row.QueueStateCode)
+    End Sub
+
+    <Fact>
     Public Sub ActionTheStateDoesNotAllowRaisesFiniteStateErrorAndThrows()
         Dim tb As New CYNORIXBackgroundQueueDataTable()
         Dim row = NewQueueRow(tb, "Export")

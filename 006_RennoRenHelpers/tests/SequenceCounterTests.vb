@@ -42,4 +42,20 @@ Public Class SequenceCounterTests
         Assert.Equal(41L, CYNORIXSequenceCounter.GetNextSequenceCounter(ta, column, 1, stepValue, True))
     End Sub
 
+    <Fact>
+    Public Sub TwoThreadsDrawingAtOnceGetDistinctNumbers()
+        Shop.NewDatabase()
+        Dim column As CYNORIXSequenceCounterColumn = New InvoiceDataTable().SequenceColumn
+        Dim numbers As New Concurrent.ConcurrentBag(Of Long)
+        Dim draw As Action = Sub()
+                                 Dim ta As New InvoiceTableAdapter
+                                 Dim stepValue As Integer
+                                 For i = 1 To 100
+                                     numbers.Add(CYNORIXSequenceCounter.GetNextSequenceCounter(ta, column, 1, stepValue))
+                                 Next
+                             End Sub
+        Assert.True(Threading.Tasks.Task.WaitAll({Threading.Tasks.Task.Run(draw), Threading.Tasks.Task.Run(draw)}, 30000))
+        Assert.Equal(200, numbers.Distinct().Count())
+    End Sub
+
 End Class

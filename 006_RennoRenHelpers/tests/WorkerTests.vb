@@ -28,6 +28,14 @@ Public Class WorkerTests
         Return True
     End Function
 
+    ''' <summary>A log that takes its time, so an aborted worker takes a while to end.</summary>
+    Private Class SlowTarget
+        Inherits Target
+        Protected Overrides Sub Write(logEvent As LogEventInfo)
+            Thread.Sleep(300)
+        End Sub
+    End Class
+
     <Fact>
     Public Sub WorkerRunsTheQueueOnItsOwnThread()
         Dim log As New MemoryTarget("queue") With {.Layout = "${threadname}|${logger}|${message}"}
@@ -61,5 +69,40 @@ Public Class WorkerTests
                 _output.WriteLine(l)
             Next
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub QueueStoppedWhileItsWorkerSleepsStartsAgainAtOnce()
+        Dim log As New MemoryTarget()
+        Dim previous = LogManager.Configuration
+        Dim cfg As New LoggingConfiguration()
+        cfg.AddRuleForAllLevels(log)
+        cfg.AddRuleForAllLevels(New SlowTarget())
+        LogManager.Configuration = cfg
+        Try
+            Dim row = New CYNORIXBackgroundQueueDataSet().CYNORIXBackgroundQueue.AddRow(1, "Export", "", Now, 60, Now, 0, Now, Now, ThreadPriority.Normal, 0, QueueState.Unstarted, "")
+            Dim w As New Worker With {.drRow = row}
+            w.StartWait()
+            Assert.True(CountLog(log, "startades", 1))
+            row.StopAbort()
+            w.StartWait()
+            Assert.Equal(QueueState.Waiting, row.QueueStateCode)
+            Assert.True(CountLog(log, "startades", 2))
+            row.StopAbort()
+        Finally
+            LogManager.Configuration = previous
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SuspendPausesTheRunningQueueAndReturns()
+        Dim row = New CYNORIXBackgroundQueueDataSet().CYNORIXBackgroundQueue.AddRow(1, "Export", "", Now, 60, Now, 0, Now, Now, ThreadPriority.Normal, 0, QueueState.Unstarted, "")
+        Dim w As New Worker With {.drRow = row}
+        w.StartWait()
+        row.RunResume()
+
+        Assert.True(Task.Run(AddressOf w.Suspend).Wait(5000))
+        Assert.Equal(QueueState.Suspended, row.QueueStateCode)
+        row.StopAbort()
     End Sub
 End Class
