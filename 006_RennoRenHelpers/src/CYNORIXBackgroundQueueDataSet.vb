@@ -617,8 +617,9 @@ Partial Public Class CYNORIXBackgroundQueueDataRow
 
                 Select Case eArgs.Action
 
-                    'StateAction "3 - Kör nu"
-                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.RunResume
+                    'StateAction "1 - Klar att köra"
+                    Case QueueStateChangedEventArgs.FiniteStateActionEnum.StartWait
+                        ' Starting a suspended queue (Worker.StartWait after Worker.Suspend) resumes it.
                         DoRunResume(QueueStateChangedEventArgs.FiniteStateEnum.Running, eArgs)
 
                     'StateAction "4 - Stoppa"

@@ -53,7 +53,7 @@ Public Class BackgroundQueueTests
 
         Assert.True(row.SuspendPause())
         Assert.Equal(QueueState.Suspended, row.QueueStateCode)
-        Assert.True(row.RunResume())
+        Assert.True(row.StartWait())
         Assert.Equal(QueueState.Running, row.QueueStateCode)
     End Sub
 
