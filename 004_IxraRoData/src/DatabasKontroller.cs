@@ -4,6 +4,7 @@ namespace IxraRo.Data
     using System.Data;
     using System.Data.OleDb;
     using System.Data.SqlClient;
+    using Microsoft.VisualBasic;
 
 
     public class DatabasKontroller
@@ -11,25 +12,25 @@ namespace IxraRo.Data
         private OleDbConnection conn;
         private string sConnString;
 
-                /// <summary>
-                /// Leaves the connection string null, so set ConnectionString before calling
-                /// OppnaDatabas.
-                /// </summary>
-                public DatabasKontroller() : base()
+        /// <summary>
+        /// Leaves the connection string null, so set ConnectionString before calling
+        /// OppnaDatabas.
+        /// </summary>
+        public DatabasKontroller()
         {
         }
 
-                public DatabasKontroller(string AccessDatabas) : base()
+        public DatabasKontroller(string AccessDatabas)
         {
             this.sConnString = this.ByggConnString(AccessDatabas);
         }
 
-                public DatabasKontroller(string SqlServer, string Databas) : base()
+        public DatabasKontroller(string SqlServer, string Databas)
         {
             this.sConnString = this.ByggConnString(SqlServer, Databas);
         }
 
-                public DatabasKontroller(string SqlServer, string Databas, string Användare, string Lösenord) : base()
+        public DatabasKontroller(string SqlServer, string Databas, string Användare, string Lösenord)
         {
             this.sConnString = this.ByggConnString(SqlServer, Databas, Användare, Lösenord);
         }
@@ -39,9 +40,7 @@ namespace IxraRo.Data
             get
             {
                 // Returns null until OppnaDatabas has run.
-                object ReturneramDbConn = default;
-                ReturneramDbConn = this.conn;
-                return ReturneramDbConn;
+                return this.conn;
             }
 
             set
@@ -53,9 +52,7 @@ namespace IxraRo.Data
         {
             get
             {
-                string ReturneramConnectionString = default;
-                ReturneramConnectionString = this.sConnString;
-                return ReturneramConnectionString;
+                return this.sConnString;
             }
 
             set
@@ -113,38 +110,32 @@ namespace IxraRo.Data
         {
             // Ett metodanrop som hanterar start av transaktion.
 
-            OleDbTransaction Transaktion;
-
             // conn is only created by OppnaDatabas, so that call must come first. The caller owns
             // the returned transaction.
-            Transaktion = this.conn.BeginTransaction();
-            return Transaktion;
+            return this.conn.BeginTransaction();
         }
 
-        public OleDbTransaction BeginTransaction(IsolationLevel isolationnlevel)
+        public OleDbTransaction BeginTransaction(IsolationLevel isolationLevel)
         {
             // Ett metodanrop som hanterar start av transaktion med angiven isolationsnivå.
 
-            OleDbTransaction Transaktion;
-
-            Transaktion = this.conn.BeginTransaction(isolationnlevel);
-            return Transaktion;
+            return this.conn.BeginTransaction(isolationLevel);
         }
 
         public string SQLDatum(DateTime Datum)
         {
             // En hjälprutin för att skicka datum till datakällan
 
-            if (Microsoft.VisualBasic.Strings.InStr(Microsoft.VisualBasic.Strings.LCase(this.sConnString), "sqlncli", Microsoft.VisualBasic.CompareMethod.Binary) > 0 | Microsoft.VisualBasic.Strings.InStr(Microsoft.VisualBasic.Strings.LCase(this.sConnString), "sqloledb", Microsoft.VisualBasic.CompareMethod.Binary) > 0)
+            if (Strings.InStr(Strings.LCase(this.sConnString), "sqlncli", CompareMethod.Binary) > 0 | Strings.InStr(Strings.LCase(this.sConnString), "sqloledb", CompareMethod.Binary) > 0)
             {
                 // SQL Server providers (SQLOLEDB or SQL Native Client, found in the lowercased
                 // connection string) take dates as quoted 'yyyy-MM-dd' text.
-                return "'" + Microsoft.VisualBasic.Strings.Format(Datum, "yyyy-MM-dd") + "'";
+                return "'" + Strings.Format(Datum, "yyyy-MM-dd") + "'";
             }
             else
             {
                 // Every other provider, such as the Jet provider, gets a #yyyy-MM-dd# literal.
-                return "#" + Microsoft.VisualBasic.Strings.Format(Datum, "yyyy-MM-dd") + "#";
+                return "#" + Strings.Format(Datum, "yyyy-MM-dd") + "#";
             }
         }
 
@@ -155,8 +146,7 @@ namespace IxraRo.Data
         private string ByggConnString(string AccessDatabas)
         {
 
-            OleDbConnectionStringBuilder Guide = default;
-            Guide = new OleDbConnectionStringBuilder();
+            OleDbConnectionStringBuilder Guide = new OleDbConnectionStringBuilder();
             Guide.DataSource = AccessDatabas;
             // The Jet 4.0 provider opens .mdb files.
             Guide.Provider = "Microsoft.Jet.OLEDB.4.0";
@@ -168,8 +158,7 @@ namespace IxraRo.Data
 
         private string ByggConnString(string SqlServer, string Databas)
         {
-            OleDbConnectionStringBuilder Guide = default;
-            Guide = new OleDbConnectionStringBuilder();
+            OleDbConnectionStringBuilder Guide = new OleDbConnectionStringBuilder();
             Guide.DataSource = SqlServer;
             Guide.Add("Initial Catalog", Databas);
             Guide.Provider = "SQLOLEDB";
@@ -183,8 +172,7 @@ namespace IxraRo.Data
 
         private string ByggConnString(string SqlServer, string Databas, string Användare, string Lösenord)
         {
-            OleDbConnectionStringBuilder Guide = default;
-            Guide = new OleDbConnectionStringBuilder();
+            OleDbConnectionStringBuilder Guide = new OleDbConnectionStringBuilder();
             Guide.DataSource = SqlServer;
             Guide.Add("Initial Catalog", Databas);
             Guide.Provider = "SQLOLEDB";

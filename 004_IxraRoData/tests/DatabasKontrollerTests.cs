@@ -5,7 +5,7 @@ using System.IO;
 using IxraRo.Data;
 using Xunit;
 
-// J5: DatabasKontroller opens a Jet file and SQL Server catalogs (on the OLE DB stand-in off Windows).
+// DatabasKontroller opens a Jet file and SQL Server catalogs (on the OLE DB stand-in off Windows).
 public class DatabasKontrollerTests : IDisposable
 {
     private readonly string dir = Path.Combine(Path.GetTempPath(), "ixraro-" + Guid.NewGuid().ToString("N"));
