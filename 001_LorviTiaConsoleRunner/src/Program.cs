@@ -10,7 +10,7 @@ namespace LorviTia.ConsoleRunner
         static void Main(string[] args)
         {
             StatistikExport exp = new StatistikExport();
-            string LanveVikProgVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString();
+            string LanveVikProgVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString();
 
             // Only the first argument is used as run mode; further arguments are ignored, and no
             // arguments means "normal".
