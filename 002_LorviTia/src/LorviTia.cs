@@ -13,7 +13,7 @@ using LorviTia.BL;
 
 namespace LorviTia
 {
-    public class LorviTia : System.ServiceProcess.ServiceBase
+    public class LorviTia : ServiceBase
     {
 
         Logger _logger;
@@ -52,7 +52,7 @@ namespace LorviTia
             catch (Exception ex)
             {
                 // Logged, then thrown on, so the service manager sees the start fail.
-                _logger.ErrorException($"Exception in OnStart.", ex);
+                _logger.ErrorException("Exception in OnStart.", ex);
                 throw;
             }
         }
@@ -74,7 +74,7 @@ namespace LorviTia
             }
             catch (Exception ex)
             {
-                _logger.ErrorException($"Exception in OnTimerElapsed.", ex);
+                _logger.ErrorException("Exception in OnTimerElapsed.", ex);
             }
             finally
             {

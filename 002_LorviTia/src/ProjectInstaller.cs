@@ -5,7 +5,7 @@ using System.ServiceProcess;
 namespace LorviTia
 {
 [RunInstaller(true)]
-public class ProjectInstaller : System.Configuration.Install.Installer
+public class ProjectInstaller : Installer
 {
 
     private IContainer components;
@@ -64,11 +64,11 @@ public class ProjectInstaller : System.Configuration.Install.Installer
 
     internal ServiceProcessInstaller LorviTia_SPI;
     internal ServiceInstaller LorviTiaInstaller;
-    private void LorviTiaInstaller_AfterInstall(object sender, System.Configuration.Install.InstallEventArgs e)
+    private void LorviTiaInstaller_AfterInstall(object sender, InstallEventArgs e)
     {
 
     }
-    private void LorviTia_SPI_AfterInstall(object sender, System.Configuration.Install.InstallEventArgs e)
+    private void LorviTia_SPI_AfterInstall(object sender, InstallEventArgs e)
     {
 
     }

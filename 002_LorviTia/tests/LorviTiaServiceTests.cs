@@ -13,7 +13,7 @@ using Xunit;
 
 namespace LorviTia.Tests
 {
-    // The service's start, tick and stop (job J3), through the service class itself. The interval
+    // The service's start, tick and stop, through the service class itself. The interval
     // comes from this project's App.config; the tick's export reads CYNORIXStatExp.xml beside the
     // tests (no jobs, no FTP server), so it only reads and saves that file.
     public class LorviTiaServiceTests
@@ -102,7 +102,7 @@ namespace LorviTia.Tests
             }
         }
 
-        // The service installer (job J4) as installutil finds and creates it: the program's
+        // The service installer as installutil finds and creates it: the program's
         // installer class marked RunInstaller(true), made through its public constructor.
         [Fact]
         public void InstallerHoldsTheLocalSystemProcessAndTheAutomaticService()
