@@ -127,19 +127,19 @@ Public Class AvanceStatDAL
     Public Function Hämta_Momsprocent_Avance() As DataTable
         ' Hämta momsprocenten för att ange hur den beräknade momsen skal anges i Avance. Momsen ska anges med punkt istället för med % eftersom
         ' den beräknas med två decimaler och inte den vanliga 25% momsen, t.ex. 25 istf 0,25.
-        Return CType(HämtaDataTable("SäljStat", "SELECT MomsProcent_1, MomsProcent_2, MomsProcent_3, MomsProcent_4, MomsProcent_5 FROM BasFakt1"), DataTable)
+        Return HämtaDataTable("SäljStat", "SELECT MomsProcent_1, MomsProcent_2, MomsProcent_3, MomsProcent_4, MomsProcent_5 FROM BasFakt1")
     End Function
 
     Public Function Hämta_Varugrupper_Avance() As DataTable
-        Return CType(HämtaDataTable("Varugrupper", "SELECT * FROM Varugrupp"), DataTable)
+        Return HämtaDataTable("Varugrupper", "SELECT * FROM Varugrupp")
     End Function
 
     Public Function Hämta_Kundgrupper_Avance() As DataTable
-        Return CType(HämtaDataTable("Kundgrupper", "SELECT * FROM Grupp WHERE NOT Kundgrupp IS NULL"), DataTable)
+        Return HämtaDataTable("Kundgrupper", "SELECT * FROM Grupp WHERE NOT Kundgrupp IS NULL")
     End Function
 
     Public Function Hämta_Artikelgrupper_Avance() As DataTable
-        Return CType(HämtaDataTable("Artikelgrupper", "SELECT * FROM Grupp WHERE NOT Artikelgrupp IS NULL"), DataTable)
+        Return HämtaDataTable("Artikelgrupper", "SELECT * FROM Grupp WHERE NOT Artikelgrupp IS NULL")
     End Function
 
     ' Frågar om kundnr i licensen
@@ -147,9 +147,9 @@ Public Class AvanceStatDAL
 
         Try
             Using cmdCYNORIXKundnr As New OleDbCommand("SELECT Kundnr from Licens", DatabasKontroller_Lic.DbConn)
-                Using drFDTKUndnr As OleDbDataReader = cmdCYNORIXKundnr.ExecuteReader
+                Using drCYNORIXKundnr As OleDbDataReader = cmdCYNORIXKundnr.ExecuteReader
                     Dim CYNORIXKundnr As New DataTable("Lic")
-                    CYNORIXKundnr.Load(drFDTKUndnr)
+                    CYNORIXKundnr.Load(drCYNORIXKundnr)
 
                     If CYNORIXKundnr.Rows.Count > 0 AndAlso Not IsDBNull(CYNORIXKundnr.Rows(0).Item("KundNr")) Then
                         Return CYNORIXKundnr.Rows(0).Item("KundNr").ToString
@@ -164,19 +164,18 @@ Public Class AvanceStatDAL
     End Function
 
     ''' <summary>
-    ''' No return type is declared, so this returns Object and callers CType it to DataTable. It
-    ''' runs the query without parameters and gives Nothing on any error, after logging the
+    ''' Runs the query without parameters and gives Nothing on any error, after logging the
     ''' query text.
     ''' </summary>
     Private Function HämtaDataTable(ByVal dataTableName As String, _
-                                         ByVal query As String)
+                                         ByVal query As String) As DataTable
         Try
-            Using cmdMinFakHsth As New OleDbCommand(query, DatabasKontroller.DbConn)
-                Using drMinFakHsth As OleDbDataReader = cmdMinFakHsth.ExecuteReader
-                    Dim MinFakHsth As New DataTable(dataTableName)
-                    MinFakHsth.Load(drMinFakHsth)
+            Using cmdData As New OleDbCommand(query, DatabasKontroller.DbConn)
+                Using drData As OleDbDataReader = cmdData.ExecuteReader
+                    Dim dt As New DataTable(dataTableName)
+                    dt.Load(drData)
 
-                    Return MinFakHsth
+                    Return dt
                 End Using
             End Using
         Catch ex As Exception

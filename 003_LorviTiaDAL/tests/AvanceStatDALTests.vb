@@ -7,7 +7,7 @@ Imports NLog
 Imports NLog.Targets
 Imports Xunit
 
-' J6: AvanceStatDAL on the example Avance databases, as a Jet file and as "sql" catalogs.
+' AvanceStatDAL on the example Avance databases, as a Jet file and as "sql" catalogs.
 Public Class AvanceStatDALTests
     Implements IDisposable
 
