@@ -81,8 +81,8 @@ Public Class StatistikExport
                         'Log in the NUI Log Server
 
                         Try
-                            Dim oLogService = New LorviTia.BL.LogService.LogServiceClient()
-                            oLogService.Log("YOUR_LOG_SERVICE_KEY", exportuppdrag.CYNORIXKundNr, exportuppdrag.Klient, appVersion, LorviTia.BL.LogService.ServiceType.BIExport, iAntalKunder & " customers, " & iAntalRader & " transactions transferred.")
+                            Dim oLogService = New LogServiceClient()
+                            oLogService.Log("YOUR_LOG_SERVICE_KEY", exportuppdrag.CYNORIXKundNr, exportuppdrag.Klient, appVersion, ServiceType.BIExport, iAntalKunder & " customers, " & iAntalRader & " transactions transferred.")
                         Catch ex As Exception
                             _logger.ErrorException("Exception in Exportera. Could not send export statistics to log service.", ex)
                         End Try
@@ -389,7 +389,6 @@ Public Class StatistikExport
                         End If
                         Dim oxmlAttribut As XmlAttribute = oxmlMainNode.OwnerDocument.CreateAttribute("fakturanr")
                         oxmlAttribut.Value = dr("fakturanr")
-                        Dim lFakturaNr = CStr((dr("fakturanr")))
                         xmlRowNode.Attributes.Append(oxmlAttribut)
 
                         lStartNr = dr("fakturanr")
@@ -627,8 +626,7 @@ Public Class StatistikExport
 
     Private Function FixaXMLBelopp(dBelopp As Double) As String
         '9=nio svenskor...
-        Dim sRet As String = Replace(dBelopp, ",", ".")
-        Return sRet
+        Return Replace(dBelopp, ",", ".")
     End Function
 
     Private Sub Skicka_FTPochArkivera(inställning As Tjänsteinställning)

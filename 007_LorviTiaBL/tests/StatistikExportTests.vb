@@ -5,7 +5,7 @@ Imports System.Xml.Linq
 Imports LorviTia.BL
 Imports Xunit
 
-' J1 and J2 through StatistikExport.Exportera as the console runner calls it: the settings file
+' The normal and the customers run through StatistikExport.Exportera as the console runner calls it: the settings file
 ' CYNORIXStatExp.xml beside the tests, the example Avance databases as a Jet file, the FTP server
 ' and the log stand-in on this machine.
 Public Class StatistikExportTests

@@ -5,7 +5,7 @@ Imports System.Xml.Linq
 Imports LorviTia.BL
 Imports Xunit
 
-' J7: the settings file read and written by Tjänsteinställning, and XmlUtil.
+' The settings file read and written by Tjänsteinställning, and XmlUtil.
 Public Class TjänsteinställningTests
 
     <Fact>
