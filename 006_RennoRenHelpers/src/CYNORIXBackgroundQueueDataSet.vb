@@ -854,8 +854,8 @@ Public Class CYNORIXBackgroundQueueDataTable
 
         ' Both timestamps come from Date.Now and fill the two trailing values of the row. They may
         ' differ by a few ticks.
-        Dim today As Date = Date.Now
-        Dim now As Date = Date.Now
+        Dim dtCreatedDate As Date = Date.Now
+        Dim dtRevisionDate As Date = Date.Now
 
         Dim rowCYNORIXBackgroundQueue As CYNORIXBackgroundQueueDataRow = CType(NewRow(), CYNORIXBackgroundQueueDataRow)
 
@@ -864,7 +864,7 @@ Public Class CYNORIXBackgroundQueueDataTable
         ' table must therefore have two more columns after them, or the assignment throws
         ' ArgumentException.
         rowCYNORIXBackgroundQueue.ItemArray = New Object() {QueueID, QueueName, QueueDesc, StartDateTime, IntervalTime, LatestDateTime, LatestExecTime,
-                                                        NextDateTime, StopDateTime, PriorityCode, QueueActivityCode, QueueStateCode, QueueErrorText, today, now}
+                                                        NextDateTime, StopDateTime, PriorityCode, QueueActivityCode, QueueStateCode, QueueErrorText, dtCreatedDate, dtRevisionDate}
         ' The primary key constraint is enforced here, so a QueueID that is already in the table
         ' throws ConstraintException.
         Rows.Add(rowCYNORIXBackgroundQueue)
@@ -877,9 +877,7 @@ Public Class CYNORIXBackgroundQueueDataTable
 
         ' Rows.Find needs the primary key set up in InitClass and returns Nothing when no row has
         ' this QueueID.
-        Dim rowCYNORIXBackgroundQueue As CYNORIXBackgroundQueueDataRow = CType(Rows.Find(New Object() {QueueID}), CYNORIXBackgroundQueueDataRow)
-
-        Return rowCYNORIXBackgroundQueue
+        Return CType(Rows.Find(New Object() {QueueID}), CYNORIXBackgroundQueueDataRow)
 
     End Function
 

@@ -633,10 +633,10 @@ Partial Public Class CYNORIXDataColumn
                 ' Server datetime type. For example, 0001-01-01 becomes 1753-01-01. The upper
                 ' bound is midnight, so 9999-12-31 15:00 becomes 9999-12-31 00:00. A value
                 ' that CDate cannot convert throws here.
-                If CDate(oDefaultValue) < New Date(1753, 1, 1) Then
-                    oDefaultValue = New Date(1753, 1, 1)
-                ElseIf CDate(oDefaultValue) > New Date(9999, 12, 31) Then
-                    oDefaultValue = New Date(9999, 12, 31)
+                If CDate(oDefaultValue) < CYNORIXDataRow.SQL_MIN_DATE Then
+                    oDefaultValue = CYNORIXDataRow.SQL_MIN_DATE
+                ElseIf CDate(oDefaultValue) > CYNORIXDataRow.SQL_MAX_DATE Then
+                    oDefaultValue = CYNORIXDataRow.SQL_MAX_DATE
                 End If
             End If
         ElseIf Me.DataType Is GetType(Boolean) Then

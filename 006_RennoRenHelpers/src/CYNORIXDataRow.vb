@@ -581,10 +581,10 @@ Public Class CYNORIXDataRow
   ''' </summary>
   ''' <param name="dtCurrent">Tidsangivelsen då den aktuella raden används.</param>
   ''' <remarks></remarks>
-  Protected Friend Sub UpdateDateTime(Optional ByVal dtCurrent As DateTime = #1/1/1753#)
+  Protected Friend Sub UpdateDateTime(Optional ByVal dtCurrent As DateTime = SQL_MIN_DATE)
     ' Any time on or before 1753-01-01, including the default argument, is replaced by the
     ' current local time.
-    If (dtCurrent <= #1/1/1753#) Then
+    If (dtCurrent <= SQL_MIN_DATE) Then
       dtCurrent = DateTime.Now
     End If
 

@@ -230,8 +230,7 @@ Public Class CYNORIXDataSet
         Dim assm As [Assembly] = [Assembly].GetAssembly(MyBase.[GetType]())
         ' Creates an instance of the runtime type by full name, ignoring case. This requires a
         ' public parameterless constructor; an unknown type name yields Nothing.
-        Dim ds As DataSet = DirectCast(assm.CreateInstance(MyBase.[GetType]().FullName, True), DataSet)
-        Return ds
+        Return DirectCast(assm.CreateInstance(MyBase.[GetType]().FullName, True), DataSet)
     End Function
 
 #Region "Schemanedladdning"
@@ -327,8 +326,8 @@ Public Class CYNORIXDataSet
         Try
             ' Only a column named exactly RowIndexNumber is affected; tables without one are left
             ' as they are.
-            If (dtTable IsNot Nothing) AndAlso (dtTable.Columns.Contains("RowIndexNumber")) Then
-                dtTable.Columns("RowIndexNumber").AutoIncrement = bAutoIncrement
+            If (dtTable IsNot Nothing) AndAlso (dtTable.Columns.Contains(CYNORIXDataRow.VAL_ROW_INDEX_NUMBER)) Then
+                dtTable.Columns(CYNORIXDataRow.VAL_ROW_INDEX_NUMBER).AutoIncrement = bAutoIncrement
             End If
         Catch ex As Exception
         End Try

@@ -56,13 +56,13 @@ Public MustInherit Class CYNORIXDataTable(Of T)
 
     Public ReadOnly Property RowIndexNumberColumn As CYNORIXDataColumn
         Get
-            RowIndexNumberColumn = Me.Columns("RowIndexNumber")
+            RowIndexNumberColumn = Me.Columns(CYNORIXDataRow.VAL_ROW_INDEX_NUMBER)
         End Get
     End Property
 
     Public ReadOnly Property GroupedRowIndexColumn As CYNORIXDataColumn
         Get
-            GroupedRowIndexColumn = Me.Columns("GroupedRowIndex")
+            GroupedRowIndexColumn = Me.Columns(CYNORIXDataRow.EXP_GROUPED_ROW_INDEX)
         End Get
     End Property
 
@@ -191,7 +191,7 @@ Public MustInherit Class CYNORIXDataTable(Of T)
             Dim dcRowIndex As CYNORIXDataColumn
             ' Mapped Hidden, so it is not written as XML content. AutoIncrement is left off,
             ' so the seed and step apply only if it is turned on later.
-            dcRowIndex = New CYNORIXValueColumn("RowIndexNumber", "Radnummer", GetType(UInt64), -1, Nothing, True, False, True, CYNORIXDataRow.OrderByEnum.None, 0, System.Data.MappingType.Hidden)
+            dcRowIndex = New CYNORIXValueColumn(CYNORIXDataRow.VAL_ROW_INDEX_NUMBER, "Radnummer", GetType(UInt64), -1, Nothing, True, False, True, CYNORIXDataRow.OrderByEnum.None, 0, System.Data.MappingType.Hidden)
             dcRowIndex.RowIndexNumber = True
             dcRowIndex.AutoIncrementSeed = 1
             dcRowIndex.AutoIncrementStep = 1
@@ -202,7 +202,7 @@ Public MustInherit Class CYNORIXDataTable(Of T)
         If Not String.IsNullOrEmpty(sGroupedExpression) Then
             'Lagra icke-fysisk kolumn med index på grupperad rad.
             Dim dcGroupedIndex As CYNORIXDataColumn
-            dcGroupedIndex = New CYNORIXExpressionColumn("GroupedRowIndex", "Grupperat radnummer", GetType(UInt64), -1, Nothing, True, True, CYNORIXDataRow.OrderByEnum.None, 0, Nothing, Nothing, sGroupedExpression, System.Data.MappingType.Attribute)
+            dcGroupedIndex = New CYNORIXExpressionColumn(CYNORIXDataRow.EXP_GROUPED_ROW_INDEX, "Grupperat radnummer", GetType(UInt64), -1, Nothing, True, True, CYNORIXDataRow.OrderByEnum.None, 0, Nothing, Nothing, sGroupedExpression, System.Data.MappingType.Attribute)
             Me.Columns.Add(dcGroupedIndex)
         End If
 
@@ -218,12 +218,12 @@ Public MustInherit Class CYNORIXDataTable(Of T)
         Dim dcCreatedDate As CYNORIXDataColumn
         ' Subclasses add their own columns before calling this. CreatedDate and RevisionDate
         ' therefore follow them in column order, and the row number column comes last.
-        dcCreatedDate = New CYNORIXDataColumn("CreatedDate", "Skapad datum", GetType(DateTime), -1, Nothing, True, True, False, False, False, CYNORIXDataRow.OrderByEnum.None, 0, Nothing, True, Nothing, Nothing, System.Data.MappingType.Element)
+        dcCreatedDate = New CYNORIXDataColumn(CYNORIXDataRow.COL_CREATED_DATE, "Skapad datum", GetType(DateTime), -1, Nothing, True, True, False, False, False, CYNORIXDataRow.OrderByEnum.None, 0, Nothing, True, Nothing, Nothing, System.Data.MappingType.Element)
         Me.Columns.Add(dcCreatedDate)
 
         '  Namn på fält för senast ändrad datum där värdet lagras när raden ändras.
         Dim dcRevisionDate As CYNORIXDataColumn
-        dcRevisionDate = New CYNORIXDataColumn("RevisionDate", "Ändrad datum", GetType(DateTime), -1, Nothing, True, True, True, False, False, CYNORIXDataRow.OrderByEnum.None, 0, Nothing, True, Nothing, Nothing, System.Data.MappingType.Element)
+        dcRevisionDate = New CYNORIXDataColumn(CYNORIXDataRow.COL_REVISION_DATE, "Ändrad datum", GetType(DateTime), -1, Nothing, True, True, True, False, False, CYNORIXDataRow.OrderByEnum.None, 0, Nothing, True, Nothing, Nothing, System.Data.MappingType.Element)
         Me.Columns.Add(dcRevisionDate)
 
         ' Both date columns are always passed, a row number column is always created, and no
@@ -371,29 +371,29 @@ Public MustInherit Class CYNORIXDataTable(Of T)
     ''' </summary>
     Public Sub UpdateRow(drRow As CYNORIXDataRow, dicValues As Collections.Specialized.OrderedDictionary)
         Dim dcColumn As CYNORIXDataColumn
-        Dim sLoop As Integer
+        Dim iLoop As Integer
         Dim bEquals As Boolean
         Dim dNewTime As DateTime
         Dim oProposedValue As Object
 
         Try
             If Not drRow Is Nothing AndAlso Not dicValues Is Nothing AndAlso dicValues.Count > 0 Then
-                For sLoop = 0 To dicValues.Count - 1
+                For iLoop = 0 To dicValues.Count - 1
                     ' Columns are matched by dictionary key. A name with no column gives
                     ' Nothing and is skipped.
-                    dcColumn = Me.Columns.Item(dicValues.Keys(sLoop))
+                    dcColumn = Me.Columns.Item(dicValues.Keys(iLoop))
                     If Not dcColumn Is Nothing Then
                         'Spara i värde i fält.
-                        oProposedValue = dicValues.Values(sLoop)
+                        oProposedValue = dicValues.Values(iLoop)
                         bEquals = False
                         ' The comparison rule follows the type of the value now in the row,
                         ' not the column type. A DBNull current value falls through to the
                         ' text comparison, where an empty proposed value counts as equal.
                         If CType(drRow, DataRow).Item(dcColumn.ColumnName).GetType.FullName = GetType(DateTime).FullName Then
-                            If String.IsNullOrEmpty(dicValues.Values(sLoop)) Then
+                            If String.IsNullOrEmpty(dicValues.Values(iLoop)) Then
                                 oProposedValue = Nothing
                                 bEquals = (drRow.Item(dcColumn.ColumnName) Is Nothing)
-                            ElseIf DateTime.TryParse(dicValues.Values(sLoop), dNewTime) Then
+                            ElseIf DateTime.TryParse(dicValues.Values(iLoop), dNewTime) Then
                                 oProposedValue = dNewTime
                                 bEquals = drRow.Item(dcColumn.ColumnName).Equals(oProposedValue)
                             End If

@@ -49,8 +49,8 @@ Public Class CYNORIXFiniteStateChangedEventArgs
   ''' <summary>
   ''' Raden som statusändringen gäller.
   ''' </summary>
-  ''' <value><see>FDTfdcDataRow</see>Den rad som statusändringen gäller.</value>
-  ''' <returns><see>FDTfdcDataRow</see>Den rad som statusändringen gäller.</returns>
+  ''' <value><see>CYNORIXDataRow</see>Den rad som statusändringen gäller.</value>
+  ''' <returns><see>CYNORIXDataRow</see>Den rad som statusändringen gäller.</returns>
   ''' <remarks>En förändring av statusfältets värde inne i en händelse spärras av kontrollernas asynkrona arbetssätt.</remarks>
   Public Overloads Property Row As CYNORIXDataRow = Nothing
 

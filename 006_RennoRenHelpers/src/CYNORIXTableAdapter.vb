@@ -604,9 +604,9 @@ Public MustInherit Class CYNORIXTableAdapter
             If dcCreatedDate IsNot Nothing Then
                 sWhere += IIf(String.IsNullOrEmpty(sWhere), "", " AND ")
                 If ConnectionIsSql() Then
-                    sWhere += "ISNULL([" + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + "]" + ", " + #1/1/1753#.ToShortDateString + ") = ISNULL(@Original_" + dcCreatedDate.ColumnName + "," + #1/1/1753#.ToShortDateString + ")"
+                    sWhere += "ISNULL([" + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + "]" + ", " + CYNORIXDataRow.SQL_MIN_DATE.ToShortDateString + ") = ISNULL(@Original_" + dcCreatedDate.ColumnName + "," + CYNORIXDataRow.SQL_MIN_DATE.ToShortDateString + ")"
                 Else
-                    sWhere += "IIF([" + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + "]" + " IS NULL, " + #1/1/1753#.ToShortDateString + ", " + "[" + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + "]" + ") = IIF(@Original_" + dcCreatedDate.ColumnName + " IS NULL, " + #1/1/1753#.ToShortDateString + ", @Original_" + dcCreatedDate.ColumnName + ")"
+                    sWhere += "IIF([" + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + "]" + " IS NULL, " + CYNORIXDataRow.SQL_MIN_DATE.ToShortDateString + ", " + "[" + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + "]" + ") = IIF(@Original_" + dcCreatedDate.ColumnName + " IS NULL, " + CYNORIXDataRow.SQL_MIN_DATE.ToShortDateString + ", @Original_" + dcCreatedDate.ColumnName + ")"
                 End If
                 dbAdapter.UpdateCommand.Parameters.Add(NewParameter("@Original_" & dcCreatedDate.ColumnName, dcCreatedDate, DataRowVersion.Original))
             End If
@@ -710,7 +710,7 @@ Public MustInherit Class CYNORIXTableAdapter
         Dim sTableList As String = ""
         Dim sSpecialWhere As String = ""
         Dim sOrderByExpression As String = ""
-        Dim sSortOrder As UInteger
+        Dim uiSortOrder As UInteger
         Dim dctOrderBy As New SortedDictionary(Of UInteger, String)
         Try
             sColumnPrefix = If(sColumnPrefix, "").Trim
@@ -805,17 +805,17 @@ Public MustInherit Class CYNORIXTableAdapter
                                 sOrderByExpression = sSource
                             End If
                             sOrderByExpression &= " " & dataCol.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.OrderBy).ToString
-                            sSortOrder = dataCol.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SortOrder)
+                            uiSortOrder = dataCol.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SortOrder)
                             ' Columns without a sort number are ordered after all numbered ones,
                             ' and equal numbers keep column order. A with 2, B with 0 and C with 1
                             ' give C, A, B.
-                            If sSortOrder < 1 Then
-                                sSortOrder = UInteger.MaxValue
+                            If uiSortOrder < 1 Then
+                                uiSortOrder = UInteger.MaxValue
                             End If
-                            If dctOrderBy.ContainsKey(sSortOrder) Then
-                                dctOrderBy(sSortOrder) &= ", " & sOrderByExpression
+                            If dctOrderBy.ContainsKey(uiSortOrder) Then
+                                dctOrderBy(uiSortOrder) &= ", " & sOrderByExpression
                             Else
-                                dctOrderBy.Add(sSortOrder, sOrderByExpression)
+                                dctOrderBy.Add(uiSortOrder, sOrderByExpression)
                             End If
                         End If
                     End If
@@ -909,10 +909,10 @@ Public MustInherit Class CYNORIXTableAdapter
     Protected Function SqlDateTimeString(dtValue As DateTime) As String
         ' *The date range is 1753-01-01 through 9999-12-31. *The time range is 00:00:00 through 23:59:59.997.
         Dim sSqlDate As String = Nothing
-        If dtValue < #1/1/1753# Then
-            dtValue = #1/1/1753#
-        ElseIf dtValue > New DateTime(9999, 12, 31) Then
-            dtValue = New DateTime(9999, 12, 31)
+        If dtValue < CYNORIXDataRow.SQL_MIN_DATE Then
+            dtValue = CYNORIXDataRow.SQL_MIN_DATE
+        ElseIf dtValue > CYNORIXDataRow.SQL_MAX_DATE Then
+            dtValue = CYNORIXDataRow.SQL_MAX_DATE
         End If
         ' A value at midnight has no fraction in ToOADate (06:00 gives .25) and is written as a
         ' date only; otherwise the time is included. Both forms use the current culture's format.
@@ -955,13 +955,13 @@ Public MustInherit Class CYNORIXTableAdapter
             End If
             If ConnectionIsSql() Then
                 If dcCreatedDate IsNot Nothing Then
-                    sLastWhere += "ISNULL(" + sColumnPrefix + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + ", " + "1753-01-01" + ") >= " + sLastDate
+                    sLastWhere += "ISNULL(" + sColumnPrefix + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + ", " + CYNORIXDataRow.SQL_MIN_DATE_STR + ") >= " + sLastDate
                     If dcRevisionDate IsNot Nothing Then
                         sLastWhere = "(" & sLastWhere & " OR "
                     End If
                 End If
                 If dcRevisionDate IsNot Nothing Then
-                    sLastWhere += "ISNULL(" + sColumnPrefix + dcRevisionDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + ", " + "1753-01-01" + ") >= " + sLastDate
+                    sLastWhere += "ISNULL(" + sColumnPrefix + dcRevisionDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + ", " + CYNORIXDataRow.SQL_MIN_DATE_STR + ") >= " + sLastDate
                     ' Avslutar inom parantes, om första tillämpad
                     If dcCreatedDate IsNot Nothing Then
                         sLastWhere &= ")"
@@ -969,14 +969,14 @@ Public MustInherit Class CYNORIXTableAdapter
                 End If
             Else
                 If dcCreatedDate IsNot Nothing Then
-                    sLastWhere += "IIF(" + sColumnPrefix + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + " IS NULL, " + "1753-01-01" + ", " + sColumnPrefix + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + ") >= " + sLastDate
+                    sLastWhere += "IIF(" + sColumnPrefix + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + " IS NULL, " + CYNORIXDataRow.SQL_MIN_DATE_STR + ", " + sColumnPrefix + dcCreatedDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + ") >= " + sLastDate
                     If dcRevisionDate IsNot Nothing Then
                         sLastWhere = "(" & sLastWhere & " OR "
                     End If
                 End If
 
                 If dcRevisionDate IsNot Nothing Then
-                    sLastWhere += "IIF(" + sColumnPrefix + dcRevisionDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + " IS NULL, " + "1753-01-01" + ", " + sColumnPrefix + dcRevisionDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + ") >= " + sLastDate
+                    sLastWhere += "IIF(" + sColumnPrefix + dcRevisionDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + " IS NULL, " + CYNORIXDataRow.SQL_MIN_DATE_STR + ", " + sColumnPrefix + dcRevisionDate.ExtendedProperties(CYNORIXDataColumn.ExtendedPropertyEnum.SourceName) + sColunpSuff + ") >= " + sLastDate
                     ' Avslutar inom parantes, om första tillämpad
                     If dcCreatedDate IsNot Nothing Then
                         sLastWhere &= ")"
@@ -1089,7 +1089,7 @@ Public MustInherit Class CYNORIXTableAdapter
                         sPagingWhere += IIf(String.IsNullOrEmpty(sPagingWhere), "", " AND ") + " EXISTS (SELECT " + sSubSelect + " FROM (" + _
                             "SELECT " + sSubSelect + ", ROW_NUMBER() OVER (ORDER BY " + sSubSelect + ") AS RowIndexNumber" + _
                             " FROM " + sFirstFrom + " RIGHT OUTER JOIN [" + datarelation.ParentTable.TableName + "] AS " + sParentAlia + IIf(String.IsNullOrEmpty(sParentWhere), "", " ON ") + sParentWhere + IIf(String.IsNullOrEmpty(sLatestWhere), "", " WHERE ") + sLatestWhere + _
-                            ") AS " + sParentAlia + " WHERE (" + "RowIndexNumber" + " BETWEEN (" + PAR_START_ROW_INDEX + " + 1) AND (" + PAR_START_ROW_INDEX + " + ABS(" + PAR_MAX_PAGING_ROWS + ")))" + " AND " + sParentWhere + ")"
+                            ") AS " + sParentAlia + " WHERE (" + CYNORIXDataRow.VAL_ROW_INDEX_NUMBER + " BETWEEN (" + PAR_START_ROW_INDEX + " + 1) AND (" + PAR_START_ROW_INDEX + " + ABS(" + PAR_MAX_PAGING_ROWS + ")))" + " AND " + sParentWhere + ")"
                     Else
                         ' Otherwise the parent is inner joined with its own changed-since
                         ' condition in ON. A child row is then returned only when its parent row
@@ -1442,7 +1442,6 @@ Public MustInherit Class CYNORIXTableAdapter
     End Function
 
     Public Overridable Function Fill(dtTable As DataTable, Optional dbCommand As Common.DbCommand = Nothing, Optional bCalcValueColumns As Boolean = True, Optional bCommandFillAll As Boolean = False) As ULong
-        Dim ulRowsFilled As ULong
         ' When ClearBeforeFill is set, the table is cleared and a garbage collection is forced
         ' before each fill.
         If ClearBeforeFill Then
@@ -1452,8 +1451,7 @@ Public MustInherit Class CYNORIXTableAdapter
         ' These are remembered so that GetDataPage repeats the same fill options.
         CommandFillAll = bCommandFillAll
         CommandCalcValues = bCalcValueColumns
-        ulRowsFilled = FillDataTable(dtTable, dbCommand, bCalcValueColumns)
-        Return ulRowsFilled
+        Return FillDataTable(dtTable, dbCommand, bCalcValueColumns)
     End Function
 
     Public Overridable Function Fill(Optional dbCommand As Common.DbCommand = Nothing, Optional bCalcValueColumns As Boolean = True) As ULong
@@ -1507,7 +1505,7 @@ Public MustInherit Class CYNORIXTableAdapter
                     ' With lStartRowIndex 0 the start moves by the signed size: 0 becomes 100 for
                     ' the next page of 100, and 200 becomes 100 for the previous one. Any other
                     ' value sets the start directly.
-                    If CType(lStartRowIndex, Decimal) = 0 Then
+                    If lStartRowIndex = 0 Then
                         startrowindexparam.Value += maxpagingrowsparam.Value
                     Else
                         startrowindexparam.Value = lStartRowIndex
@@ -1740,7 +1738,7 @@ Public MustInherit Class CYNORIXTableAdapter
     Protected Friend Function AdapterUpdate(drRow As CYNORIXDataRow) As Integer
         If drRow IsNot Nothing Then
             If CreatedDateColumn IsNot Nothing OrElse RevisionDateColumn IsNot Nothing Then
-                drRow.UpdateDateTime(#1/1/1753#) ' Uppdaterar skapad och ändrad kolumnerna
+                drRow.UpdateDateTime(CYNORIXDataRow.SQL_MIN_DATE) ' Uppdaterar skapad och ändrad kolumnerna
             End If
         End If
         Return Adapter.Update(New DataRow() {drRow})
@@ -1754,7 +1752,7 @@ Public MustInherit Class CYNORIXTableAdapter
         If dataRows IsNot Nothing Then
             If CreatedDateColumn IsNot Nothing OrElse RevisionDateColumn IsNot Nothing Then
                 For Each drRow As CYNORIXDataRow In dataRows
-                    drRow.UpdateDateTime(#1/1/1753#) ' Uppdaterar skapad och ändrad kolumnerna
+                    drRow.UpdateDateTime(CYNORIXDataRow.SQL_MIN_DATE) ' Uppdaterar skapad och ändrad kolumnerna
                 Next
             End If
         End If
@@ -1770,7 +1768,7 @@ Public MustInherit Class CYNORIXTableAdapter
                 aUpdRows = dataTable.Select("", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent Or DataViewRowState.ModifiedOriginal)
                 If aUpdRows IsNot Nothing Then
                     For Each drRow As CYNORIXDataRow In aUpdRows
-                        drRow.UpdateDateTime(#1/1/1753#) ' Uppdaterar skapad och ändrad kolumnerna
+                        drRow.UpdateDateTime(CYNORIXDataRow.SQL_MIN_DATE) ' Uppdaterar skapad och ändrad kolumnerna
                     Next
                 End If
             End If
