@@ -5,9 +5,9 @@ Imports System.Xml.Linq
 Imports LorviTia.BL
 Imports Xunit
 
-' The normal and the customers run through StatistikExport.Exportera as the console runner calls it: the settings file
-' CYNORIXStatExp.xml beside the tests, the example Avance databases as a Jet file, the FTP server
-' and the log stand-in on this machine.
+' The normal and the customers run through StatistikExport.Exportera as the console runner calls
+' it: the settings file CYNORIXStatExp.xml beside the tests, the example Avance databases as a Jet
+' file, the FTP server and the log stand-in on this machine.
 Public Class StatistikExportTests
     Implements IClassFixture(Of Servrar), IDisposable
 
